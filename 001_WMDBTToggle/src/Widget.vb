@@ -4,7 +4,7 @@ Imports System.Security.Cryptography
 
 Public Class Widget
 
-    Private DirWidget As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+    Private DirWidget As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
     Private DimScale As Single = 1
     Private WidthWidget As Integer = 72
     Private HeightWidget As Integer = 96
@@ -28,21 +28,21 @@ Public Class Widget
 
             Dim wdv As WmdUnlockVerification = New WmdUnlockVerification("WMD-BTTOGGLE")
 
-            result = wdv.verifySignature(DirWidget & "\unlock.txt", "WMD-BTTOGGLE")
+            result = wdv.verifySignature(DirWidget & "/unlock.txt", "WMD-BTTOGGLE")
 
             ' Only VALID unlocks the tile; every other result code leaves it locked.
             If result = 0 Then
                 isUnlocked = True
             End If
 
-            imgBackground = New Bitmap(DirWidget & "\gfx\background.png")
+            imgBackground = New Bitmap(DirWidget & "/gfx/background.png")
 
             ' Starts as the opposite of the live radio state, so the first DrawWidget call sees a
             ' change and builds bluetoothBmp.
             currentBluetoothState = Not Microsoft.WindowsMobile.Status.SystemState.BluetoothStatePowerOn
 
-            imgOn = New Bitmap(DirWidget & "\gfx\bluetoothOn.png")
-            imgOff = New Bitmap(DirWidget & "\gfx\bluetoothOff.png")
+            imgOn = New Bitmap(DirWidget & "/gfx/bluetoothOn.png")
+            imgOff = New Bitmap(DirWidget & "/gfx/bluetoothOff.png")
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Load Widget Error")
@@ -105,7 +105,7 @@ Public Class Widget
             If isUnlocked Then
                 Dim myProcess As Process
                 ' WaitForExit blocks the calling thread until the helper exits.
-                myProcess = System.Diagnostics.Process.Start(DirWidget & "\btonoff.exe", "")
+                myProcess = System.Diagnostics.Process.Start(DirWidget & "/btonoff.exe", "")
                 myProcess.WaitForExit()
             Else
                 MsgBox("Please visit http://widgets.example/bttoggle for more information.", MsgBoxStyle.OkOnly, "WMD-BTToggle")

@@ -2,7 +2,7 @@ Imports Microsoft.WindowsMobile.Status
 Imports System.Drawing.Imaging
 
 Public Class Widget
-    Private DirWidget As String
+    Private DirWidget As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
     Private scale As Single
     Private lastTime As Date
     Private WidthWidget As Integer
@@ -24,15 +24,17 @@ Public Class Widget
             ' = 2.
             scale = Math.Max(480 / Math.Min(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height), 640 / Math.Max(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height))
 
-            imgBg = New Bitmap(DirWidget & "\gfx\background.png")
-            imgBattRe = New Bitmap(DirWidget & "\gfx\battRd.png")
-            imgBattGr = New Bitmap(DirWidget & "\gfx\battGr.png")
-            imgBattYe = New Bitmap(DirWidget & "\gfx\battYe.png")
-            imgBattEmpty = New Bitmap(DirWidget & "\gfx\battEmpty.png")
-            imgSign = New Bitmap(DirWidget & "\gfx\sign.png")
-            imgSignEmpty = New Bitmap(DirWidget & "\gfx\signEmpty.png")
-            imgAntenna = New Bitmap(DirWidget & "\gfx\antenna.png")
-            imgBattery = New Bitmap(DirWidget & "\gfx\battery.png")
+            imgBg = New Bitmap(DirWidget & "/gfx/background.png")
+            WidthWidget = imgBg.Width
+            HeightWidget = imgBg.Height
+            imgBattRe = New Bitmap(DirWidget & "/gfx/battRd.png")
+            imgBattGr = New Bitmap(DirWidget & "/gfx/battGr.png")
+            imgBattYe = New Bitmap(DirWidget & "/gfx/battYe.png")
+            imgBattEmpty = New Bitmap(DirWidget & "/gfx/battEmpty.png")
+            imgSign = New Bitmap(DirWidget & "/gfx/sign.png")
+            imgSignEmpty = New Bitmap(DirWidget & "/gfx/signEmpty.png")
+            imgAntenna = New Bitmap(DirWidget & "/gfx/antenna.png")
+            imgBattery = New Bitmap(DirWidget & "/gfx/battery.png")
             ' Vertically centres the bars on the antenna icon; the result is rounded to Integer.
             yPos = (imgAntenna.Height - imgSign.Height) / 2
         Catch ex As Exception

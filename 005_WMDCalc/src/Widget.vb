@@ -11,8 +11,8 @@ Public Class Widget
 
 
 #Region "Class initializers"
-    Private DirWidget As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase)
-    Private BaseDirGfx As String = DirWidget + "\gfx"
+    Private DirWidget As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
+    Private BaseDirGfx As String = DirWidget + "/gfx"
     Private DirGfx As String = BaseDirGfx
     Private WidthWidget As Integer = 420
     Private HeightWidget As Integer = 180
@@ -108,35 +108,35 @@ Public Class Widget
 
 
             updateMgr = New UpdateManager(CInt(updateRate), 0)
-            DirGfx = DirGfx + "\default"
+            DirGfx = DirGfx + "/default"
 
-            BGApp = New Bitmap(DirGfx + "\background.png")
+            BGApp = New Bitmap(DirGfx + "/background.png")
 
             'Set the True Dimensions for the current theme
             WidthWidget = BGApp.Width
             HeightWidget = BGApp.Height
             widgetMgr = New WidgetManager(BGApp, True)
 
-            img0 = New Bitmap(DirGfx + "\0.png")
-            img1 = New Bitmap(DirGfx + "\1.png")
-            img2 = New Bitmap(DirGfx + "\2.png")
-            img3 = New Bitmap(DirGfx + "\3.png")
-            img4 = New Bitmap(DirGfx + "\4.png")
-            img5 = New Bitmap(DirGfx + "\5.png")
-            img6 = New Bitmap(DirGfx + "\6.png")
-            img7 = New Bitmap(DirGfx + "\7.png")
-            img8 = New Bitmap(DirGfx + "\8.png")
-            img9 = New Bitmap(DirGfx + "\9.png")
-            imgSep = New Bitmap(DirGfx + "\Sep.png")
+            img0 = New Bitmap(DirGfx + "/0.png")
+            img1 = New Bitmap(DirGfx + "/1.png")
+            img2 = New Bitmap(DirGfx + "/2.png")
+            img3 = New Bitmap(DirGfx + "/3.png")
+            img4 = New Bitmap(DirGfx + "/4.png")
+            img5 = New Bitmap(DirGfx + "/5.png")
+            img6 = New Bitmap(DirGfx + "/6.png")
+            img7 = New Bitmap(DirGfx + "/7.png")
+            img8 = New Bitmap(DirGfx + "/8.png")
+            img9 = New Bitmap(DirGfx + "/9.png")
+            imgSep = New Bitmap(DirGfx + "/Sep.png")
 
-            imgC = New Bitmap(DirGfx + "\C.png")
-            imgAdd = New Bitmap(DirGfx + "\Add.png")
-            imgSub = New Bitmap(DirGfx + "\Sub.png")
-            imgMul = New Bitmap(DirGfx + "\Mul.png")
-            imgDiv = New Bitmap(DirGfx + "\Div.png")
-            imgEq = New Bitmap(DirGfx + "\Eq.png")
+            imgC = New Bitmap(DirGfx + "/C.png")
+            imgAdd = New Bitmap(DirGfx + "/Add.png")
+            imgSub = New Bitmap(DirGfx + "/Sub.png")
+            imgMul = New Bitmap(DirGfx + "/Mul.png")
+            imgDiv = New Bitmap(DirGfx + "/Div.png")
+            imgEq = New Bitmap(DirGfx + "/Eq.png")
 
-            imgResult = New Bitmap(DirGfx + "\result.png")
+            imgResult = New Bitmap(DirGfx + "/result.png")
 
             inNumber1 = ""
             inNumber2 = ""
@@ -296,7 +296,7 @@ Public Class Widget
         Try
 
             If id = "0" Then
-                If inNumber1 <> "0" Then
+                If outResult <> "0" Then
                     addDigit("0")
                 End If
 

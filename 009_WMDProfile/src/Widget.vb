@@ -4,13 +4,13 @@ Imports System.Reflection
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Drawing.Drawing2D
-Imports WMDProfile.clsNotification
+Imports clsNotification
 
 Public Class Widget
 
     'Main variables
-    Private DirWidget As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
-    Private DirGfx As String = DirWidget & "\gfx"
+    Private DirWidget As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
+    Private DirGfx As String = DirWidget & "/gfx"
     Private WidthWidget As Integer = 96
     Private HeightWidget As Integer = 96
     Private SettingsFile As String
@@ -39,7 +39,7 @@ Public Class Widget
                 scale = CInt(640 / Screen.PrimaryScreen.Bounds.Width)
             End If
 
-            BGApp = New Bitmap(DirGfx & "\background.png")
+            BGApp = New Bitmap(DirGfx & "/background.png")
             bmpApp = New Bitmap(BGApp.Width, BGApp.Height)
 
         Catch ex As Exception
@@ -67,12 +67,12 @@ Public Class Widget
                     currentIa = IA
                     bmpGx.DrawImage(BGApp, 0, 0)
 
-                    ' Normal switches the ringer off and shows the mute icon, Unknown turns
+                    ' None switches the ringer off and shows the mute icon, On turns
                     ' ringing on, and Vibrate sets vibrate.
-                    If currentProfile = SoundType.Normal Then
+                    If currentProfile = SoundType.None Then
                         profile.SetRingerOff()
                         setIcon(bmpGx, IA, "mute.png")
-                    ElseIf currentProfile = SoundType.Unknown Then
+                    ElseIf currentProfile = SoundType.On Then
                         profile.SetRingerOn()
                         setIcon(bmpGx, IA, "ring.png")
                     ElseIf currentProfile = SoundType.Vibrate Then
@@ -111,17 +111,17 @@ Public Class Widget
     End Sub
 
     ''' <summary>
-    ''' Any tap cycles the mode, wherever it lands. The order is Normal, Unknown, Vibrate, then back
-    ''' to Normal.
+    ''' Any tap cycles the mode, wherever it lands. The order is None, On, Vibrate, then back
+    ''' to None.
     ''' </summary>
     Public Sub ClickOnWidget(ByVal Position As Rectangle, ByVal PointMouse As Point)
         Try
-            If currentProfile = SoundType.Normal Then
-                currentProfile = SoundType.Unknown
-            ElseIf currentProfile = SoundType.Unknown Then
+            If currentProfile = SoundType.None Then
+                currentProfile = SoundType.On
+            ElseIf currentProfile = SoundType.On Then
                 currentProfile = SoundType.Vibrate
             ElseIf currentProfile = SoundType.Vibrate Then
-                currentProfile = SoundType.Normal
+                currentProfile = SoundType.None
             End If
             forceRefresh = True
         Catch ex As Exception
@@ -149,7 +149,7 @@ Public Class Widget
     End Function
 
     Private Sub setIcon(ByVal gx As Graphics, ByVal ia As ImageAttributes, ByVal iconName As String)
-        Dim TempIcon As Bitmap = New Bitmap(DirGfx & "\" & iconName)
+        Dim TempIcon As Bitmap = New Bitmap(DirGfx & "/" & iconName)
         Dim RectIcon As New Rectangle(0, 0, WidthWidget, HeightWidget)
         ia.SetColorKey(TempIcon.GetPixel(0, 0), TempIcon.GetPixel(0, 0))
         gx.DrawImage(TempIcon, RectIcon, 0, 0, bmpApp.Width, bmpApp.Height, GraphicsUnit.Pixel, ia)

@@ -1,0 +1,76 @@
+Imports System.Reflection
+Imports System.Drawing.Imaging
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Loads a widget the way the host does, from its own folder under widgets/, and works it: draws,
+''' taps, reads its fields, and reads and closes the message boxes it shows.
+''' </summary>
+Public Module Host
+    Public ReadOnly Widgets As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(Host).Assembly.Location), "../../widgets"))
+
+    ''' <summary>Writes the device state file (Name=value lines) and points DEVICE_STATE at it.</summary>
+    Public Function DeviceState(ParamArray lines() As String) As String
+        Dim file As String = Path.Combine(Path.GetTempPath(), "device-state-test.txt")
+        IO.File.WriteAllLines(file, lines)
+        Environment.SetEnvironmentVariable("DEVICE_STATE", file)
+        Return file
+    End Function
+
+    Public Function Load(ByVal name As String, Optional ByVal unlocked As Boolean = False, Optional ByVal settings As String = Nothing) As Object
+        Dim dll As String = Path.Combine(Widgets, name, name & ".dll")
+        Dim widget As Object = Activator.CreateInstance(Assembly.LoadFrom(dll).GetTypes().First(Function(t) t.Name = "Widget"))
+        If unlocked Then SetField(widget, "isUnlocked", True)
+        widget.LoadWidget(If(settings, Path.Combine(Widgets, name, "settings.txt")))
+        Return widget
+    End Function
+
+    Public Function Position(ByVal widget As Object) As Rectangle
+        Return New Rectangle(0, 0, widget.GetDimension("width"), widget.GetDimension("height"))
+    End Function
+
+    Public Function Draw(ByVal widget As Object) As Bitmap
+        Dim bmp As New Bitmap(CInt(widget.GetDimension("width")), CInt(widget.GetDimension("height")))
+        Using g As Graphics = Graphics.FromImage(bmp)
+            widget.DrawWidget(g, "", Position(widget), New ImageAttributes(), 0)
+        End Using
+        Return bmp
+    End Function
+
+    Public Sub Tap(ByVal widget As Object, ByVal x As Integer, ByVal y As Integer)
+        widget.ClickOnWidget(Position(widget), New Point(x, y))
+    End Sub
+
+    Public Function GetField(ByVal obj As Object, ByVal name As String) As Object
+        Return obj.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(obj)
+    End Function
+
+    Public Sub SetField(ByVal obj As Object, ByVal name As String, ByVal value As Object)
+        obj.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(obj, value)
+    End Sub
+
+    ''' <summary>Runs action and returns the texts of the message boxes it showed, closing each.</summary>
+    Public Function MessageBoxes(ByVal action As Action) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                       Dim text As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+                                       If text IsNot Nothing Then
+                                           texts.Add(text.GetValue(f))
+                                           f.Close()
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        action()
+        timer.Dispose()
+        Return texts
+    End Function
+
+    ''' <summary>Whether the pixel is nearest in colour to expected of the given choices.</summary>
+    Public Function Near(ByVal actual As Color, ByVal expected As Color) As Boolean
+        Return Math.Abs(CInt(actual.R) - expected.R) + Math.Abs(CInt(actual.G) - expected.G) + Math.Abs(CInt(actual.B) - expected.B) < 40
+    End Function
+End Module

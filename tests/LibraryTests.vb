@@ -48,3 +48,62 @@ Public Class LibraryTests
         Assert.False(New UpdateManager(60, 2).canUpdate(False, Nothing))
     End Sub
 End Class
+
+Public Class LibrarySettingsLogAndUnlockTests
+    <Fact>
+    Public Sub SettingsGiveValuesOrDefaultsAndYesNoAsBooleans()
+        Dim file As String = Path.GetTempFileName()
+        IO.File.WriteAllLines(file, {"Skin = dark", "showMemory=Yes", "maxDays=5", "empty="})
+        Dim settings As New WidgetSettings(file)
+        Assert.Equal("dark", settings.getSetting("skin", "default"))
+        Assert.True(CBool(settings.getSetting("showMemory", "no")))
+        Assert.Equal(5, CInt(settings.getSetting("maxDays", 7)))
+        Assert.Equal("", settings.getSetting("empty", "x"))
+        Assert.Equal("7", settings.getSetting("missing", 7))
+        Dim shown As Boolean = settings.getSetting("missing", "no")
+        Assert.False(shown)
+        Assert.Equal("True", New WidgetSettings(file & ".none").getSetting("any", "YES"))
+        settings.addSetting("maxDays", "3")
+        settings.addSetting("London|UK", "London")
+        Assert.Equal("3", settings.getSetting("maxDays", 7))
+        Assert.Equal("London", settings.getSetting("London|UK", ""))
+        settings.clearSettings()
+        Assert.Equal("default", settings.getSetting("skin", "default"))
+    End Sub
+
+    <Fact>
+    Public Sub TheLogWritesOnlyWithinItsLevel()
+        Dim file As String = Path.GetTempFileName()
+        Dim errors As New DebugLog(file, 100, "1")
+        Assert.True(errors.isLogging)
+        Assert.Equal("", errors.log(DebugLog.LOG_DEBUG, "detail"))
+        Assert.EndsWith("failed", errors.log(DebugLog.LOG_ERROR, "failed"))
+        Assert.Single(IO.File.ReadAllLines(file))
+        Dim off As New DebugLog(file, 100, "none")
+        Assert.False(off.isLogging)
+        Assert.Equal("", off.log(DebugLog.LOG_ERROR, "failed"))
+        Dim kept As New DebugLog(file, 2, "4")
+        For i As Integer = 1 To 3
+            kept.log(4.0F, "line " & i)
+        Next
+        Assert.Equal(2, IO.File.ReadAllLines(file).Length)
+        Assert.EndsWith("line 3", IO.File.ReadAllLines(file)(1))
+    End Sub
+
+    <Fact>
+    Public Sub TheUnlockCheckGivesEachRefusalItsCode()
+        Dim check As New WmdUnlockVerification("WMD-WIDGETS", Nothing)
+        Dim file As String = Path.GetTempFileName()
+        Dim signature As String = Convert.ToBase64String(New Byte(127) {})
+        Dim code = Function(text As String) As UnlockErrorCode
+                       IO.File.WriteAllText(file, text)
+                       Return check.verifySignature(file, "WMD-AGENDA")
+                   End Function
+        Assert.Equal(UnlockErrorCode.VerificationError, CType(check.verifySignature(file & ".missing", "WMD-AGENDA"), UnlockErrorCode))
+        Assert.Equal(UnlockErrorCode.VerificationError, code("dummy|WMD-AGENDA|1/1/2999" & vbLf & signature))
+        Assert.Equal(UnlockErrorCode.InvalidDeviceId, code("phone-1|WMD-AGENDA|1/1/2999" & vbCrLf & signature))
+        Assert.Equal(UnlockErrorCode.WrongWidgetName, code("dummy|WMD-CLOCK|1/1/2999" & vbCrLf & signature))
+        Assert.Equal(UnlockErrorCode.DateInvalid, code("dummy|WMD-AGENDA|1/1/2000" & vbCrLf & signature))
+        Assert.Equal(UnlockErrorCode.Invalid, code("dummy|WMD-AGENDA,WMD-CLOCK|1/1/2999" & vbCrLf & signature))
+    End Sub
+End Class

@@ -25,8 +25,8 @@ Public Class Widget
     '
     ' Widget variables :
     '   these variables are required to
-    Dim DirWidget As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase)
-    Dim BaseDirGfx As String = DirWidget & "\gfx"
+    Dim DirWidget As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
+    Dim BaseDirGfx As String = DirWidget & "/gfx"
     Dim DirGfx As String = BaseDirGfx
 
     ' WidthWidget = Widget's width
@@ -192,12 +192,13 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
                 log.log(4, "exe name: " & wmdProcess.Exe)
 
-                ' Only the small icon is requested, and a single one.
-                Dim dwIcons As IntPtr = ExtractIconEx(wmdProcess.Exe, 0, Nothing, lpdwSmallIcon, 1)
-
-                Dim ico As Icon = Icon.FromHandle(dwIcons)
+                ' Only the small icon is requested, and a single one; its handle comes back in the
+                ' array.
+                ExtractIconEx(wmdProcess.Exe, 0, Nothing, lpdwSmallIcon, 1)
+                Dim dwIcons As IntPtr = lpdwSmallIcon(0)
 
                 If dwIcons <> IntPtr.Zero Then
+                    Dim ico As Icon = Icon.FromHandle(dwIcons)
 
                     log.log(4, "icon handle: " & dwIcons.ToString)
                     Dim bm As Bitmap = New Bitmap(ico.Width, ico.Height)
@@ -246,7 +247,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
             Dim u As WmdUnlockVerification = New WmdUnlockVerification("WMD-WIDGETS", log)
             ' Either of two product keys in unlock.txt unlocks the widget. verifySignature
             ' returning 0 means the signature is valid.
-            Dim retVerify As Integer = u.verifySignature(DirWidget & "\unlock.txt", "WMD-WIDGETS")
+            Dim retVerify As Integer = u.verifySignature(DirWidget & "/unlock.txt", "WMD-WIDGETS")
 
             If retVerify = 0 Then
                 isUnlocked = True
@@ -257,7 +258,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
             If Not (isUnlocked) Then
 
                 u = New WmdUnlockVerification("WMD-TASKMANAGER", log)
-                retVerify = u.verifySignature(DirWidget & "\unlock.txt", "WMD-TASKMANAGER")
+                retVerify = u.verifySignature(DirWidget & "/unlock.txt", "WMD-TASKMANAGER")
 
                 If retVerify = 0 Then
                     isUnlocked = True
@@ -283,7 +284,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
             ' -------------------------------- 
             ' Load some widget parameters in the INI file
-            Dim wds As WidgetSettings = New WidgetSettings(DirWidget & "\settings.txt")
+            Dim wds As WidgetSettings = New WidgetSettings(DirWidget & "/settings.txt")
 
             Dim sDebugLevel As String = LCase(wds.getSetting("debugLevel", "none"))
 
@@ -295,16 +296,16 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                 If (yesNo = MsgBoxResult.Yes) Then
                     log = Nothing
 
-                    log = New DebugLog(DirWidget & "\Log.txt", 100, sDebugLevel)
+                    log = New DebugLog(DirWidget & "/Log.txt", 100, sDebugLevel)
 
                 Else
-                    log = New DebugLog(DirWidget & "\Log.txt", 100, 0)
+                    log = New DebugLog(DirWidget & "/Log.txt", 100, 0)
 
                 End If
 
             Else
                 ' We are not allowing the user to disable debug messages (for now).
-                log = New DebugLog(DirWidget & "\Log.txt", 100, 0)
+                log = New DebugLog(DirWidget & "/Log.txt", 100, 0)
 
             End If
 
@@ -316,9 +317,9 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
             '   with INI files, you can add your own parameters in adition to the required settings :
             ' ex: Name of the skin folder = color
-            DirGfx = BaseDirGfx & "\skins" & "\" & wds.getSetting("skin", "default")
+            DirGfx = BaseDirGfx & "/skins" & "/" & wds.getSetting("skin", "default")
 
-            Dim sfntSkinSettings As WidgetSettings = New WidgetSettings(DirGfx & "\skinSettings.txt")
+            Dim sfntSkinSettings As WidgetSettings = New WidgetSettings(DirGfx & "/skinSettings.txt")
             Dim sfntSkinFamily As String = sfntSkinSettings.getSetting("fntExe.Family", "Verdana")
             Dim sfntSkinSize As String = sfntSkinSettings.getSetting("fntExe.Size", 5)
             Dim sfntSkinColor As String = sfntSkinSettings.getSetting("fntExe.Color", "220,220,220")
@@ -363,7 +364,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
             showMemory = LCase(sfntSkinSettings.getSetting("showMemory", True))
 
             Dim sBG As String = sfntSkinSettings.getSetting("background", "background.png")
-            BGApp = New Bitmap(DirGfx & "\" & sBG)
+            BGApp = New Bitmap(DirGfx & "/" & sBG)
 
             ' Create your WidgetManager
             ' --------------------------- 
@@ -373,14 +374,14 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
             widgetMgr = New WidgetManager(BGApp, False)
 
-            imgDefaultIcon = New Bitmap(DirGfx & "\defaultIcon.png")
+            imgDefaultIcon = New Bitmap(DirGfx & "/defaultIcon.png")
 
-            imgUp = New Bitmap(DirGfx & "\up.png")
-            imgDown = New Bitmap(DirGfx & "\down.png")
-            imgUpDisabled = New Bitmap(DirGfx & "\upDisabled.png")
-            imgDownDisabled = New Bitmap(DirGfx & "\downDisabled.png")
-            imgKill = New Bitmap(DirGfx & "\kill.png")
-            imgMemory = New Bitmap(DirGfx & "\memory.png")
+            imgUp = New Bitmap(DirGfx & "/up.png")
+            imgDown = New Bitmap(DirGfx & "/down.png")
+            imgUpDisabled = New Bitmap(DirGfx & "/upDisabled.png")
+            imgDownDisabled = New Bitmap(DirGfx & "/downDisabled.png")
+            imgKill = New Bitmap(DirGfx & "/kill.png")
+            imgMemory = New Bitmap(DirGfx & "/memory.png")
 
             ' Example: a width of 420 with a 32 px kill image and a 32 px up arrow leaves 420 - 20
             ' - 32 - 32 = 336 px for text.
@@ -399,7 +400,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
             ' and a 32 px image give an offset of 4.
             imgKillOffset = (textheight - imgKill.Height) / 2
 
-            imgDownY = HeightWidget - 5 - imgDown.Width
+            imgDownY = HeightWidget - 5 - imgDown.Height
 
             ' Centres the memory icon in the gap between the bottom of the up arrow at 5 + upH and
             ' the top of the down arrow at imgDownY. Example: (203 + 5 + 32 - 40) / 2 = 100.
@@ -584,7 +585,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                     'Center the text
                     Dim textXPos As Integer = (imgMemory.Width - pctWidth) / 2
 
-                    widgetMgr.showTextAt(pctStr, fntMemoryPct, imgUpDownPos + textXPos, textMemoryY, pctWidth, 1, True, clickIdActivate & ItemCount, Nothing)
+                    widgetMgr.showTextAt(pctStr, fntMemoryPct, imgUpDownPos + textXPos, textMemoryY, pctWidth, 1, True, clickIdMemory, Nothing)
 
                 End If
 

@@ -203,7 +203,7 @@ Partial Public Class Widget
             ' Either the shared WMD-WIDGETS key or the WMD-WORLDCLOCK key in unlock.txt unlocks
             ' the widget. A result of 0 means the signature was accepted.
             uvf = New WmdUnlockVerification("WMD-WIDGETS", Me.log)
-            verifyResult = uvf.verifySignature(DirWidget & "\unlock.txt", "WMD-WIDGETS")
+            verifyResult = uvf.verifySignature(DirWidget & "/unlock.txt", "WMD-WIDGETS")
 
             If verifyResult = 0 Then
                 Me.isUnlocked = True
@@ -211,7 +211,7 @@ Partial Public Class Widget
 
             If Not Me.isUnlocked Then
                 uvf = New WmdUnlockVerification("WMD-WORLDCLOCK", Me.log)
-                verifyResult = uvf.verifySignature(DirWidget & "\unlock.txt", "WMD-WORLDCLOCK")
+                verifyResult = uvf.verifySignature(DirWidget & "/unlock.txt", "WMD-WORLDCLOCK")
 
                 If verifyResult = 0 Then
                     Me.isUnlocked = True
@@ -219,7 +219,7 @@ Partial Public Class Widget
             End If
 
             'Load debug settings 
-            Dim widgetSettings As WidgetSettings = New WidgetSettings(DirWidget & "\settings.txt")
+            Dim widgetSettings As WidgetSettings = New WidgetSettings(DirWidget & "/settings.txt")
             Dim debugLevel As String = LCase(widgetSettings.getSetting("debugLevel", "none"))
 
             If debugLevel <> "none" Then
@@ -227,10 +227,12 @@ Partial Public Class Widget
 
                 If msgResult = vbYes Then
                     Me.log = Nothing
-                    Me.log = New DebugLog(DirWidget & "\Log.txt", 100, debugLevel)
+                    Me.log = New DebugLog(DirWidget & "/Log.txt", 100, debugLevel)
+                Else
+                    Me.log = New DebugLog(DirWidget & "/Log.txt", 100, CStr(0.0F))
                 End If
             Else
-                Me.log = New DebugLog(DirWidget & "\Log.txt", 100, CStr(0.0F))
+                Me.log = New DebugLog(DirWidget & "/Log.txt", 100, CStr(0.0F))
             End If
 
             'Load custom settings    
@@ -250,7 +252,7 @@ Partial Public Class Widget
             End If
 
             'Load the time zone settings and create daylight savings list
-            Dim timeZoneSettings As WidgetSettings = New WidgetSettings(DirWidget & "\timeZoneSettings.txt")
+            Dim timeZoneSettings As WidgetSettings = New WidgetSettings(DirWidget & "/timeZoneSettings.txt")
             Dim nowLocal As Date = Now
             Dim nowGMT As Date = nowLocal.ToUniversalTime
 
@@ -396,17 +398,17 @@ Partial Public Class Widget
 
             'Load the graphics
 
-            BGApp = New Bitmap(BaseDirGfx & "\background" & numberOfClocksDisplayed & ".png")
+            BGApp = New Bitmap(BaseDirGfx & "/background" & numberOfClocksDisplayed & ".png")
 
             WidthWidget = BGApp.Width
             HeightWidget = BGApp.Height
 
-            imgClockBackground = New Bitmap(BaseDirGfx & "\clockBackground.png")
-            imgSun = New Bitmap(BaseDirGfx & "\sun.png")
-            imgLeft = New Bitmap(BaseDirGfx & "\left.png")
-            imgLeftDisabled = New Bitmap(BaseDirGfx & "\leftDisabled.png")
-            imgRight = New Bitmap(BaseDirGfx & "\right.png")
-            imgRightDisabled = New Bitmap(BaseDirGfx & "\rightDisabled.png")
+            imgClockBackground = New Bitmap(BaseDirGfx & "/clockBackground.png")
+            imgSun = New Bitmap(BaseDirGfx & "/sun.png")
+            imgLeft = New Bitmap(BaseDirGfx & "/left.png")
+            imgLeftDisabled = New Bitmap(BaseDirGfx & "/leftDisabled.png")
+            imgRight = New Bitmap(BaseDirGfx & "/right.png")
+            imgRightDisabled = New Bitmap(BaseDirGfx & "/rightDisabled.png")
 
             Me.widgetMgr = New WidgetManager(BGApp, False)
             Me.updateMgr = New UpdateManager(0, 0)
@@ -586,7 +588,7 @@ Partial Public Class Widget
 
                 ' A rule that could not be parsed leaves MinValue (year 1), so any year before
                 ' 2005 is shown as "none".
-                If cityInfo.daylightSavings.startDate.Year >= 2005 Then
+                If cityInfo.daylightSavings IsNot Nothing AndAlso cityInfo.daylightSavings.startDate.Year >= 2005 Then
                     msg = msg & vbCrLf & "  - start: " & cityInfo.daylightSavings.startDate.ToShortDateString & ", " & cityInfo.daylightSavings.startDate.ToShortTimeString & vbCrLf
                     msg = msg & "  - end: " & cityInfo.daylightSavings.endDate.ToShortDateString & ", " & cityInfo.daylightSavings.endDate.ToShortTimeString
                 Else

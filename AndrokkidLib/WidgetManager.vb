@@ -78,14 +78,14 @@ Namespace wmdsoft.androkkid.widget
         End Function
 
         ''' <summary>
-        ''' Draws text from x, y up to the right edge width, wrapped at words to at most maxLines lines, or
+        ''' Draws text at x, y within width, wrapped at words to at most maxLines lines, or
         ''' with noWrap only broken at its own line ends. Returns the y below it, or -1 (drawing nothing)
         ''' where it does not fit above the bottom of the widget.
         ''' </summary>
         Public Function showTextAt(ByVal text As String, ByVal font As WidgetFont, ByVal x As Integer, ByVal y As Integer, ByVal width As Integer, _
                                    Optional ByVal maxLines As Integer = 1, Optional ByVal noWrap As Boolean = False, _
                                    Optional ByVal id As String = "", Optional ByVal info As Object = Nothing) As Integer
-            Dim lines As List(Of String) = wrap(text, font, width - x, noWrap)
+            Dim lines As List(Of String) = wrap(text, font, width, noWrap)
             If lines.Count > maxLines Then lines.RemoveRange(maxLines, lines.Count - maxLines)
             Dim lineHeight As Integer = Math.Ceiling(font.font.GetHeight(gx))
             Dim bottom As Integer = y + lineHeight * lines.Count

@@ -74,3 +74,29 @@ Public Module Host
         Return Math.Abs(CInt(actual.R) - expected.R) + Math.Abs(CInt(actual.G) - expected.G) + Math.Abs(CInt(actual.B) - expected.B) < 40
     End Function
 End Module
+
+Public Module Stores
+    ''' <summary>Writes the PIM store (one item a line) and points PIM_STORE at it; each call a new file.</summary>
+    Public Function PimStore(ParamArray lines() As String) As String
+        Dim file As String = Path.Combine(Path.GetTempPath(), "pim-store-" & Guid.NewGuid().ToString("N") & ".txt")
+        IO.File.WriteAllLines(file, lines)
+        Environment.SetEnvironmentVariable("PIM_STORE", file)
+        Return file
+    End Function
+
+    Public Function At(ByVal time As Date) As String
+        Return time.ToString("yyyy-MM-dd HH:mm")
+    End Function
+
+    ''' <summary>Runs action with the widget folder's settings.txt replaced by lines, then puts it back.</summary>
+    Public Sub WithSettings(ByVal name As String, ByVal lines() As String, ByVal action As Action)
+        Dim file As String = Path.Combine(Host.Widgets, name, "settings.txt")
+        Dim original As String = IO.File.ReadAllText(file)
+        Try
+            IO.File.WriteAllLines(file, lines)
+            action()
+        Finally
+            IO.File.WriteAllText(file, original)
+        End Try
+    End Sub
+End Module

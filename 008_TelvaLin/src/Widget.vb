@@ -1,19 +1,19 @@
 Imports System.Collections.Generic
-Imports LORVIDORAndrokkidLib.wmdsoft.androkkid.widget
+Imports WMDAndrokkidLib.wmdsoft.androkkid.widget
 Imports System.IO
 Imports System.Reflection
 Imports System.Drawing
 Imports Microsoft.WindowsMobile.PocketOutlook
 Imports System.Windows.Forms
-Imports LORVIDORAndrokkidLib
+Imports WMDAndrokkidLib
 
 Public Class Widget
 
     ''' <summary>
     ''' The settings, unlock file, log and skins are all found relative to this folder.
     ''' </summary>
-    Private DirWidget As String = System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase)
-    Private BaseDirGfx As String = DirWidget & "\gfx\skins"
+    Private DirWidget As String = System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
+    Private BaseDirGfx As String = DirWidget & "/gfx/skins"
     ''' <summary>
     ''' Starting values only. LoadWidget replaces both with the background bitmap's size.
     ''' </summary>
@@ -146,16 +146,16 @@ Public Class Widget
             ' A result of 0 from verifySignature counts as unlocked. The second name is tried
             ' against the same unlock.txt only when the first fails. log is still Nothing here,
             ' because it is created only after debugLevel is read.
-            Dim lorvidorVerification As LorvidorUnlockVerification = New LorvidorUnlockVerification("LORVIDOR-WIDGETS", log)
-            Dim unlocked As Integer = lorvidorVerification.verifySignature(DirWidget & "\unlock.txt", "LORVIDOR-WIDGETS")
+            Dim lorvidorVerification As WmdUnlockVerification = New WmdUnlockVerification("LORVIDOR-WIDGETS", log)
+            Dim unlocked As Integer = lorvidorVerification.verifySignature(DirWidget & "/unlock.txt", "LORVIDOR-WIDGETS")
             If unlocked = 0 Then
                 isUnlocked = True
             End If
 
             'Verification for single app version
             If Not isUnlocked Then
-                lorvidorVerification = New LorvidorUnlockVerification("LORVIDOR-NEXTAPPOINTMENTS", log)
-                unlocked = lorvidorVerification.verifySignature(DirWidget & "\unlock.txt", "LORVIDOR-NEXTAPPOINTMENTS")
+                lorvidorVerification = New WmdUnlockVerification("LORVIDOR-NEXTAPPOINTMENTS", log)
+                unlocked = lorvidorVerification.verifySignature(DirWidget & "/unlock.txt", "LORVIDOR-NEXTAPPOINTMENTS")
                 If unlocked = 0 Then
                     isUnlocked = True
                 End If
@@ -166,7 +166,7 @@ Public Class Widget
             ' scaleHeight goes to every font, and scaleWidth divides the tab spacing.
             scaleWidth = 480 / Screen.PrimaryScreen.Bounds.Width
             scaleHeight = 640 / Screen.PrimaryScreen.Bounds.Height
-            Dim settings As WidgetSettings = New WidgetSettings(DirWidget & "\settings.txt")
+            Dim settings As WidgetSettings = New WidgetSettings(DirWidget & "/settings.txt")
 
             ' Any value other than "none", in any letter case, asks the user first. If the user
             ' declines, log stays Nothing and myLog does nothing.
@@ -181,7 +181,7 @@ Public Class Widget
 
             ' All font settings and images below come from this skin folder. A missing image makes
             ' its Bitmap constructor throw, which ends LoadWidget.
-            DirGfx = BaseDirGfx & "\" & settings.getSetting("skin", "transparent")
+            DirGfx = BaseDirGfx & "/" & settings.getSetting("skin", "transparent")
             
             includeAllDayAppointments = settings.getSetting("includeAllDayAppointments", "yes")
             maxLinesPerAppointment = settings.getSetting("maxLinesPerAppointment", 3)
@@ -211,7 +211,7 @@ Public Class Widget
 
 
             'fonts
-            Dim fntSettings As WidgetSettings = New WidgetSettings(DirGfx & "\settings.txt")
+            Dim fntSettings As WidgetSettings = New WidgetSettings(DirGfx & "/settings.txt")
 
             fntFamily = fntSettings.getSetting("fntNoAppointments.Family", "Verdana")
             fntSize = fntSettings.getSetting("fntNoAppointments.Size", 7)
@@ -291,16 +291,16 @@ Public Class Widget
             updateMgr = New UpdateManager(updateRate, waitTimeBeforeUpdateVerification)
 
 
-            imgLeft = New Bitmap(DirGfx & "\left.png")
-            imgLeftDisabled = New Bitmap(DirGfx & "\leftDisabled.png")
-            imgRight = New Bitmap(DirGfx & "\right.png")
-            imgRightDisabled = New Bitmap(DirGfx & "\rightDisabled.png")
-            imgUpdate = New Bitmap(DirGfx & "\update.png")
-            imgWarning = New Bitmap(DirGfx & "\warning.png")
-            imgCalendar = New Bitmap(DirGfx & "\calendar.png")
+            imgLeft = New Bitmap(DirGfx & "/left.png")
+            imgLeftDisabled = New Bitmap(DirGfx & "/leftDisabled.png")
+            imgRight = New Bitmap(DirGfx & "/right.png")
+            imgRightDisabled = New Bitmap(DirGfx & "/rightDisabled.png")
+            imgUpdate = New Bitmap(DirGfx & "/update.png")
+            imgWarning = New Bitmap(DirGfx & "/warning.png")
+            imgCalendar = New Bitmap(DirGfx & "/calendar.png")
 
             styleFile = fntSettings.getSetting("background", "background.png")
-            BGApp = New Bitmap(DirGfx & "\" & styleFile)
+            BGApp = New Bitmap(DirGfx & "/" & styleFile)
             ' The layout width follows the skin's background image, so every right-aligned icon
             ' and arrow moves with it.
             WidthWidget = BGApp.Width
@@ -339,7 +339,7 @@ Public Class Widget
                 thread.Start()
 
 
-                updateMgr.canUpdate(False, New LogoInfo(DirGfx & "\logo.png", "LORVIDOR-NextAppointmens v1.3", vbCrLf & "Initializing...", " ", widgetMgr, g, IA, Position))
+                updateMgr.canUpdate(False, New LogoInfo(DirGfx & "/logo.png", "LORVIDOR-NextAppointmens v1.3", vbCrLf & "Initializing...", " ", widgetMgr, g, IA, Position))
 
 
             End If
@@ -906,13 +906,13 @@ Public Class Widget
     End Sub
 
     ''' <summary>
-    ''' With "hh:mm", times strictly after midnight and before 11:59:59 get "a" and all others get
-    ''' "p". For example, 09:30 gives "09:30a", 13:15 gives "01:15p", and exactly 00:00 gives "p".
+    ''' With "hh:mm", times from midnight to before noon get "a" and all others get "p". For
+    ''' example, 00:00 gives "12:00a", 09:30 gives "09:30a" and 13:15 gives "01:15p".
     ''' Any other format is passed straight to ToString.
     ''' </summary>
     Public Function formatTime(ByVal t As DateTime, ByVal timeFormat As String)
         If timeFormat = "hh:mm" Then
-            If t > New DateTime(t.Year, t.Month, t.Day, 0, 0, 0) And t < New DateTime(t.Year, t.Month, t.Day, 11, 59, 59) Then
+            If t.Hour < 12 Then
                 Return t.ToString(timeFormat) & "a"
             Else
                 Return t.ToString(timeFormat) & "p"
@@ -983,7 +983,7 @@ Public Class Widget
             End If
             Return False
         Catch ex As Exception
-            log.log(1, "handleClick(): " & vbCrLf & ex.Message & vbCrLf & ex.StackTrace)
+            myLog(1, "handleClick(): " & vbCrLf & ex.Message & vbCrLf & ex.StackTrace)
             Return False
         End Try
     End Function
@@ -1154,7 +1154,7 @@ Public Class Widget
 
     Private Sub createLogFile(ByVal debugLevel As String)
         log = Nothing
-        log = New DebugLog(DirWidget & "\Log.txt", 100, debugLevel)
+        log = New DebugLog(DirWidget & "/Log.txt", 100, debugLevel)
     End Sub
 
 

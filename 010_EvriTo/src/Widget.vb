@@ -9,7 +9,7 @@ Imports Microsoft.WindowsMobile.Status
 Imports Microsoft.WindowsMobile.PocketOutlook
 Imports Microsoft.Win32
 Imports System.Windows.Forms
-Imports LORVIDORAndrokkidLib.wmdsoft.androkkid.widget
+Imports WMDAndrokkidLib.wmdsoft.androkkid.widget
 
 ''' <summary>
 ''' Home-screen widget that shows one information item at a time. Items are read from settings.txt
@@ -21,8 +21,8 @@ Public Class Widget
     Private Const DIRECTION_LEFT  As Single = 0.0F
     Private Const DIRECTION_RIGHT As Single = 1.0F
 
-    Private DirWidget As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase)
-    Private BaseDirGfx As String = DirWidget & "\gfx"
+    Private DirWidget As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
+    Private BaseDirGfx As String = DirWidget & "/gfx"
     Private DirGfx As String = BaseDirGfx
     Private WidthWidget As Integer = 440
     Private HeightWidget As Integer = 100
@@ -63,14 +63,14 @@ Public Class Widget
                 scale = 640 / Screen.PrimaryScreen.Bounds.Width
             End If
 
-            Dim unlockVerification As LorvidorUnlockVerification = New LorvidorUnlockVerification("LORVIDOR-REGINFO", log)
+            Dim unlockVerification As WmdUnlockVerification = New WmdUnlockVerification("LORVIDOR-REGINFO", log)
 
-            Dim valid As Integer = unlockVerification.verifySignature(DirWidget + "\unlock.txt", "LORVIDOR-REGINFO")
+            Dim valid As Integer = unlockVerification.verifySignature(DirWidget + "/unlock.txt", "LORVIDOR-REGINFO")
             If (valid = 0) Then
                 isUnlocked = True
             End If
 
-            Dim set1 As WidgetSettings = New WidgetSettings(DirWidget & "\settings.txt")
+            Dim set1 As WidgetSettings = New WidgetSettings(DirWidget & "/settings.txt")
             Dim p0 As String = LCase(set1.getSetting("debugLevel", "none"))
 
             ' If the user declines, a log is still created with level "0". That keeps every later
@@ -81,17 +81,17 @@ Public Class Widget
                                                      MsgBoxStyle.YesNo, "LORVIDOR-RegInfo")
                 If (result = MsgBoxResult.Yes) Then
                     log = Nothing
-                    log = New DebugLog(DirWidget + "\Log.txt", 100, p0)
+                    log = New DebugLog(DirWidget + "/Log.txt", 100, p0)
                 Else
-                    log = New DebugLog(DirWidget + "\Log.txt", 100, CStr(0.0F))
+                    log = New DebugLog(DirWidget + "/Log.txt", 100, CStr(0.0F))
                 End If
             Else
-                log = New DebugLog(DirWidget + "\Log.txt", 100, CStr(0.0F))
+                log = New DebugLog(DirWidget + "/Log.txt", 100, CStr(0.0F))
             End If
 
-            ' Skin graphics are taken from gfx\skins\<skin>. The background, arrow bitmaps and
+            ' Skin graphics are taken from gfx/skins/<skin>. The background, arrow bitmaps and
             ' widget size all come from this folder.
-            DirGfx = BaseDirGfx & "\skins\" & set1.getSetting("skin", "default")
+            DirGfx = BaseDirGfx & "/skins/" & set1.getSetting("skin", "default")
 
             ' read the font definitions:
             Dim family As String = set1.getSetting("fntText.Family", "Verdana")
@@ -140,7 +140,7 @@ Public Class Widget
 
 
             ' ===== LOAD GFX =====
-            BGApp = New Bitmap(DirGfx & "\background.png")
+            BGApp = New Bitmap(DirGfx & "/background.png")
             ' The widget size follows the background bitmap, so GetDimension reports the skin's
             ' size once loading succeeds.
             WidthWidget = BGApp.Width
@@ -154,8 +154,8 @@ Public Class Widget
                 currentItem = 0
             End If
 
-            imgLeft = New Bitmap(DirGfx & "\left.png")
-            imgRight = New Bitmap(DirGfx & "\right.png")
+            imgLeft = New Bitmap(DirGfx & "/left.png")
+            imgRight = New Bitmap(DirGfx & "/right.png")
             updateMgr = New UpdateManager(refreshRate, 0)
 
         Catch ex As Exception
@@ -200,7 +200,7 @@ Public Class Widget
                     ' Arrows are drawn only when there is something to rotate to. Their click ids
                     ' "LEFT" and "RIGHT" are handled in handleClick.
                     widgetMgr.showImageAt(imgLeft, 5, (HeightWidget - imgLeft.Height) / 2, "LEFT", Nothing)
-                    widgetMgr.showImageAt(imgRight, BGApp.Width - MARGIN - imgRight.Height, (HeightWidget - imgRight.Height) / 2, "RIGHT", Nothing)
+                    widgetMgr.showImageAt(imgRight, BGApp.Width - MARGIN - imgRight.Width, (HeightWidget - imgRight.Height) / 2, "RIGHT", Nothing)
                 End If
 
                 Dim x As Integer              ' x coordinate
@@ -218,7 +218,7 @@ Public Class Widget
                 maxWidth = BGApp.Width - MARGIN - imgRight.Width - MARGIN - x
                 y = MARGIN
 
-                If (isUnlocked) Then
+                If (isUnlocked And infoItems.Count > 0) Then
                     Dim item As RegInfoItem
                     Dim counter As Integer = 1
                     item = infoItems.Item(currentItem)
@@ -290,16 +290,16 @@ Public Class Widget
                     If (text.IndexOf("|") >= 0) Then
                         Dim arr() As String = text.Split("|"c)
                         If (Trim(arr(0)) <> "") Then
-                            y = widgetMgr.showTextAt(Trim(arr(0)), fntTitle, x, y, maxWidth - x, 3, False, "KEY_INFO1", exe)
+                            y = widgetMgr.showTextAt(Trim(arr(0)), fntTitle, x, y, maxWidth - (x - MARGIN - imgLeft.Width - MARGIN), 3, False, "KEY_INFO1", exe)
                         End If
                         text = arr(1)
                     End If
                     log.log(4.0F, "Item: " & text)
                     If (Trim(text) <> "") Then
-                        widgetMgr.showTextAt(text, fntText, x, y, maxWidth - x, 3, False, "KEY_INFO2", exe)
+                        widgetMgr.showTextAt(text, fntText, x, y, maxWidth - (x - MARGIN - imgLeft.Width - MARGIN), 3, False, "KEY_INFO2", exe)
                     End If
-                Else
-                    widgetMgr.showTextAt("Visit http://reginfo.example", fntText, x, MARGIN, maxWidth - x, 3, False, "", Nothing)
+                ElseIf Not isUnlocked Then
+                    widgetMgr.showTextAt("Visit http://reginfo.example", fntText, x, MARGIN, maxWidth, 3, False, "", Nothing)
                 End If
                 updateMgr.setUpdating(False)
             End If
@@ -591,7 +591,7 @@ Public Class Widget
                             val = "Power off"
                         ElseIf (Microsoft.WindowsMobile.Status.SystemState.WiFiStateConnected) Then
                             val = "Power on, connected" & vbNewLine & _
-                                  "Number of connections: " & Microsoft.WindowsMobile.Status.SystemState.ConnectionsBluetoothCount
+                                  "Number of connections: " & Microsoft.WindowsMobile.Status.SystemState.ConnectionsNetworkCount
                         Else
                             val = "Power on, not connected"
                         End If
@@ -635,7 +635,7 @@ Public Class Widget
 
                 ' "next" is the marker DrawWidget uses to skip an item. The "title|value" form is
                 ' split again there.
-                If (val = "" And _showEmptyItems = False) Then
+                If val = "next" Or (val = "" And _showEmptyItems = False) Then
                     Return "next"
                 ElseIf (_prefix = "") Then
                     Return val

@@ -33,7 +33,7 @@ Namespace wmdsoft.androkkid.widget
                 End Using
             End If
             For Each line As String In New String() {title, text, address}
-                y = Math.Max(y, manager.showTextAt(line, font, 5, y, manager.width, 3, False))
+                y = Math.Max(y, manager.showTextAt(line, font, 5, y, manager.width - 10, 3, False))
             Next
             manager.drawWidget(g, position)
         End Sub

@@ -2,7 +2,7 @@ Public Class Part011Tests
     ' A program of the test's own, under a name of its own, is the one application listed.
     Private Shared Function StartOwnProgram() As Process
         Dim program As String = Path.Combine(Path.GetTempPath(), "obdatortest")
-        IO.File.Copy("/bin/sleep", program, True)
+        If Not IO.File.Exists(program) Then IO.File.Copy("/bin/sleep", program)
         Return Process.Start(program, "600")
     End Function
 

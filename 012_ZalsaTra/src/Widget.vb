@@ -1,9 +1,9 @@
 Imports System.Drawing
 Imports System.Threading
 Imports System.Diagnostics
-Imports LORVIDORAndrokkidLib
-Imports LORVIDORAndrokkidLib.wmdsoft.androkkid
-Imports LORVIDORAndrokkidLib.wmdsoft.androkkid.widget
+Imports WMDAndrokkidLib
+Imports WMDAndrokkidLib.wmdsoft.androkkid
+Imports WMDAndrokkidLib.wmdsoft.androkkid.widget
 
 Public Class Widget
 
@@ -97,6 +97,247 @@ Public Class Widget
     Private numCitiesUpdated As Integer
     Private updatedCities() As String
     Private updatedLocations() As String
+
+    Public Sub LoadWidget(ByVal PathSettingsFile As String)
+        Try
+            SettingsFile = PathSettingsFile
+            DirWidget = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
+            Dim settings As New WidgetSettings(DirWidget & "/settings.txt")
+            log = New DebugLog(DirWidget & "/Log.txt", 100, LCase(settings.getSetting("debugLevel", "none")))
+
+            ' The same screen scale as the sibling widgets: 1 on a 640 pixel high screen.
+            scale = 640 / System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height
+            MARGIN = 5
+
+            ' Up to five locations, "region|country|city"; numLocations counts up to the last one set.
+            ReDim locations(4), locationsUpdatePriority(4), updatedLocations(4), weather(5), updatedCities(5)
+            For i As Integer = 0 To 4
+                locations(i) = settings.getSetting("location" & (i + 1), "")
+                If locations(i) <> "" Then numLocations = i + 1
+            Next
+            unit = settings.getSetting("Unit", "C")
+            updateFrequency = settings.getSetting("updateFrequency", 60)
+            updateType = settings.getSetting("updateType", "update")
+            timeFormat = settings.getSetting("timeFormat", "HH:mm")
+            dateFormat = settings.getSetting("dateFormat", "dd/MM")
+
+            BaseDirGfx = DirWidget & "/gfx/skins/" & settings.getSetting("skin", "default")
+            Dim skin As New WidgetSettings(BaseDirGfx & "/skinSettings.txt")
+            fntCity = getFont(skin, "fntCity", 10, "Bold")
+            fntDate = getFont(skin, "fntDate", 7, "Regular")
+            fntTodayTemp = getFont(skin, "fntTodayTemp", 16, "Bold")
+            fntTodayInfo = getFont(skin, "fntTodayInfo", 8, "Regular")
+            fntForecastTemp = getFont(skin, "fntForecastTemp", 8, "Bold")
+            fntForecastInfo = getFont(skin, "fntForecastInfo", 7, "Regular")
+
+            BGApp = New Bitmap(BaseDirGfx & "/" & skin.getSetting("background", "background.png"))
+            WidthWidget = BGApp.Width
+            HeightWidget = BGApp.Height
+            imgSun = New Bitmap(BaseDirGfx & "/sun.png")
+            imgMoon = New Bitmap(BaseDirGfx & "/moon.png")
+            imgThermo = New Bitmap(BaseDirGfx & "/thermo.png")
+            imgWind = New Bitmap(BaseDirGfx & "/wind.png")
+            imgPressure = New Bitmap(BaseDirGfx & "/pressure.png")
+            imgHumidity = New Bitmap(BaseDirGfx & "/humidity.png")
+            imgVisibility = New Bitmap(BaseDirGfx & "/visibility.png")
+            imgLeft = New Bitmap(BaseDirGfx & "/left.png")
+            imgRight = New Bitmap(BaseDirGfx & "/right.png")
+            imgUpdate = New Bitmap(BaseDirGfx & "/update.png")
+            imgUpdateAll = New Bitmap(BaseDirGfx & "/updateAll.png")
+            imgBrowser = New Bitmap(BaseDirGfx & "/browser.png")
+            imgUvIndex = New Bitmap(BaseDirGfx & "/uvIndex.png")
+            imgUvIndexPointer = New Bitmap(BaseDirGfx & "/uvIndexPointer.png")
+            imgAirQuality = New Bitmap(BaseDirGfx & "/airQuality.png")
+            imgPollen = New Bitmap(BaseDirGfx & "/pollen.png")
+            imgPollenPointer = New Bitmap(BaseDirGfx & "/pollenPointer.png")
+
+            widgetMgr = New WidgetManager(BGApp, False)
+            updateMgr = New UpdateManager(60, 0)
+
+            ' The weather saved by earlier updates; the first automatic update comes only after
+            ' updateFrequency minutes.
+            currentWeatherIndex = -1
+            For i As Integer = 0 To numLocations - 1
+                If locations(i) <> "" Then
+                    weather(i) = New WeatherUpdater(i, locations(i), unit, False, "no_update", DirWidget, Nothing, log).getLatest
+                    If weather(i) IsNot Nothing And currentWeatherIndex < 0 Then currentWeatherIndex = i
+                End If
+            Next
+            If currentWeatherIndex < 0 Then currentWeatherIndex = 0
+            forceRefresh = True
+
+            autoUpdateThread = New Thread(AddressOf autoUpdate)
+            autoUpdateThread.IsBackground = True
+            autoUpdateThread.Start()
+        Catch ex As Exception
+            MsgBox("LoadWidget() error: " & ex.Message, MsgBoxStyle.Critical, "Error")
+        End Try
+    End Sub
+
+    Private Function getFont(ByVal skin As WidgetSettings, ByVal name As String, ByVal size As Integer, ByVal style As String) As WidgetFont
+        Return New WidgetFont(skin.getSetting(name & ".Family", "Tahoma"), skin.getSetting(name & ".Size", size), skin.getSetting(name & ".Style", style), _
+                              skin.getSetting(name & ".Color", "255,255,255"), scale, skin.getSetting(name & ".Outlined", "no"), skin.getSetting(name & ".Shadowed", "yes"))
+    End Function
+
+    Public Sub DrawWidget(ByRef g As Graphics, ByVal Name As String, ByVal Position As Rectangle, ByVal IA As Imaging.ImageAttributes, ByVal Inflate As Single)
+        Try
+            If updateMgr.canUpdate(forceRefresh Or showPanel, Nothing) Then
+                updateMgr.setUpdating(True)
+                widgetMgr.drawBackground(IA, AddressOf handleClick, Position)
+
+                ' A panel opened by a tap is drawn once and stays until the next full redraw
+                ' (CLOSE_PANEL, another city, new weather).
+                If showPanel And Not forceRefresh Then
+                    showPanel = False
+                    drawPanel()
+                Else
+                    forceRefresh = False
+                    showPanel = False
+                    panel = PANEL_NONE
+                    drawWeather()
+                End If
+                updateMgr.setUpdating(False)
+            End If
+
+            widgetMgr.drawWidget(g, Position)
+        Catch ex As Exception
+            updateMgr.setUpdating(False)
+            log.log(1, "DrawWidget() error: " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The current city: its name and the time of the data between the city arrows, the current
+    ''' icon, temperature and text, sunrise and sunset of today, wind, pressure, humidity and
+    ''' visibility, the forecast days (a tap opens their details) and the update, update-all,
+    ''' browse and air buttons.
+    ''' </summary>
+    Private Sub drawWeather()
+        Dim y As Integer = MARGIN
+        widgetMgr.showImageAt(imgLeft, MARGIN, y, "PREV_CITY", Nothing)
+        widgetMgr.showImageAt(imgRight, WidthWidget - MARGIN - imgRight.Width, y, "NEXT_CITY", Nothing)
+
+        Dim w As WeatherInfo = weather(currentWeatherIndex)
+        If w Is Nothing Then
+            widgetMgr.showTextAt(IIf(updating, "Updating...", "No weather yet."), fntCity, MARGIN * 2 + imgLeft.Width, y, WidthWidget, 1, True)
+        Else
+            Dim title As String = w.city & "  " & w.getDate.ToString(dateFormat) & " " & w.getDate.ToString(timeFormat)
+            widgetMgr.showTextAt(title, fntCity, (WidthWidget - widgetMgr.getTextWidth(title, fntCity)) / 2, y, WidthWidget, 1, True)
+            y += imgLeft.Height + MARGIN
+
+            ' Today is the forecast day of this date, else the first one.
+            todayForecastIndex = 0
+            For i As Integer = 0 To w.forecast.Length - 1
+                If w.forecast(i).getDate.Day = Now.Day And w.forecast(i).getDate.Month = Now.Month Then todayForecastIndex = i
+            Next
+
+            Dim x As Integer = MARGIN
+            If IO.File.Exists(DirWidget & "/gfx/" & w.currentIcon & ".png") Then
+                Using icon As New Bitmap(DirWidget & "/gfx/" & w.currentIcon & ".png")
+                    widgetMgr.showImageAt(icon, x, y, "", Nothing)
+                    x += icon.Width + MARGIN
+                End Using
+            End If
+            widgetMgr.showImageAt(imgThermo, x, y, "", Nothing)
+            xTemp = x + imgThermo.Width + MARGIN
+            Dim yText As Integer = widgetMgr.showTextAt(w.currentTemperature & "°" & w.unitTemp, fntTodayTemp, xTemp, y, WidthWidget, 1, True)
+            widgetMgr.showTextAt(w.currentText, fntTodayInfo, xTemp, yText, WidthWidget / 2 - xTemp, 2, False)
+
+            ' Sunrise and sunset of today, with the sun by day and the moon by night.
+            xSun = WidthWidget / 2
+            If w.forecast.Length > 0 Then
+                Dim today As WeatherForecast = w.forecast(todayForecastIndex)
+                Date.TryParse(Now.ToString("yyyy-MM-dd ") & today.sunRise, morning)
+                Date.TryParse(Now.ToString("yyyy-MM-dd ") & today.sunSet, evening)
+                isDayTime = morning <= Now And Now < evening
+                widgetMgr.showImageAt(IIf(isDayTime, imgSun, imgMoon), xSun, y, "", Nothing)
+                widgetMgr.showTextAt(today.sunRise & vbLf & today.sunSet, fntTodayInfo, xSun + imgSun.Width + MARGIN, y, WidthWidget, 2, True)
+            End If
+            xWind = xSun
+            xPressure = xSun + (WidthWidget - imgUpdate.Width - xSun) / 2
+            xHumidity = xSun
+            Dim yRow As Integer = y + imgSun.Height + MARGIN
+            widgetMgr.showImageAt(imgWind, xWind, yRow, "", Nothing)
+            widgetMgr.showTextAt(w.currentWindSpeed & " " & w.unitSpeed, fntTodayInfo, xWind + imgWind.Width + MARGIN, yRow, WidthWidget, 1, True)
+            widgetMgr.showImageAt(imgPressure, xPressure, yRow, "", Nothing)
+            widgetMgr.showTextAt(w.currentPressure, fntTodayInfo, xPressure + imgPressure.Width + MARGIN, yRow, WidthWidget, 1, True)
+            yRow += imgWind.Height + MARGIN
+            widgetMgr.showImageAt(imgHumidity, xHumidity, yRow, "", Nothing)
+            widgetMgr.showTextAt(w.currentHumidity & "%", fntTodayInfo, xHumidity + imgHumidity.Width + MARGIN, yRow, WidthWidget, 1, True)
+            widgetMgr.showImageAt(imgVisibility, xPressure, yRow, "", Nothing)
+            widgetMgr.showTextAt(w.currentVisibility, fntTodayInfo, xPressure + imgVisibility.Width + MARGIN, yRow, WidthWidget, 1, True)
+
+            ' Today and the next forecast days, in columns along the bottom.
+            Dim columnWidth As Integer = (WidthWidget - imgUpdate.Width - MARGIN * 2) / 5
+            x = MARGIN
+            y = HeightWidget - MARGIN - 70
+            For i As Integer = todayForecastIndex To Math.Min(w.forecast.Length - 1, todayForecastIndex + 4)
+                Dim f As WeatherForecast = w.forecast(i)
+                Dim yDay As Integer = widgetMgr.showTextAt(Left(f.forecastDay, 3), fntForecastInfo, x, y, columnWidth, 1, True, "DETAILS" & i, f)
+                If IO.File.Exists(DirWidget & "/gfx/" & f.dayIcon & ".png") Then
+                    Using icon As New Bitmap(DirWidget & "/gfx/" & f.dayIcon & ".png")
+                        yDay = widgetMgr.showImageAt(icon, x, yDay, 50, "DETAILS" & i, f)
+                    End Using
+                End If
+                widgetMgr.showTextAt(f.dayHigh & "/" & f.dayLow & "°", fntForecastTemp, x, yDay, columnWidth, 1, True, "DETAILS" & i, f)
+                x += columnWidth
+            Next
+        End If
+
+        ' The buttons, down the right edge under the next-city arrow.
+        Dim xButton As Integer = WidthWidget - MARGIN - imgUpdate.Width
+        Dim yButton As Integer = MARGIN * 2 + imgRight.Height
+        yButton = widgetMgr.showImageAt(imgUpdate, xButton, yButton, "UPDATE", Nothing) + MARGIN
+        yButton = widgetMgr.showImageAt(imgUpdateAll, xButton, yButton, "ALL_UPDATE", Nothing) + MARGIN
+        yButton = widgetMgr.showImageAt(imgBrowser, xButton, yButton, "BROWSE", Nothing) + MARGIN
+        widgetMgr.showImageAt(imgAirQuality, xButton, yButton, "AIR_INFO", Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' The tapped forecast day's details, or the UV index, air quality and pollen of the current
+    ''' city, with a close button.
+    ''' </summary>
+    Private Sub drawPanel()
+        Dim w As WeatherInfo = weather(currentWeatherIndex)
+        Dim x As Integer = MARGIN
+        Dim y As Integer = MARGIN
+        If panel = PANEL_DETAILS Then
+            Dim f As WeatherForecast = panelWeatherForecast
+            If IO.File.Exists(DirWidget & "/gfx/" & f.dayIcon & ".png") Then
+                Using icon As New Bitmap(DirWidget & "/gfx/" & f.dayIcon & ".png")
+                    widgetMgr.showImageAt(icon, x, y, "", Nothing)
+                    x += icon.Width + MARGIN
+                End Using
+            End If
+            Dim text As String = f.forecastDay & " " & f.getDate.ToString(dateFormat) & vbLf & _
+                "High " & f.dayHigh & "°, low " & f.dayLow & "° (feels like " & f.dayRealFeelHigh & "°/" & f.dayRealFeelLow & "°)" & vbLf & _
+                "Sunrise " & f.sunRise & ", sunset " & f.sunSet & vbLf & _
+                "Rain " & f.dayPrecipationAmount & " " & w.unitRainAmount & ", wind " & f.dayWindSpeed & " " & w.unitSpeed & vbLf & _
+                f.dayShortText & vbLf & f.dayLongText
+            widgetMgr.showTextAt(text, fntTodayInfo, x, y, WidthWidget - x - MARGIN * 3 - imgUpdate.Width, 8, False)
+        ElseIf panel = PANEL_AIR_INFO Then
+            currentUvIndex = w.uvIndex
+            airQuality = w.airQuality
+            treePollen = w.treePollen
+            weedPollen = w.weedPollen
+            moldPollen = w.moldPollen
+            grassPollen = w.grassPollen
+            ' The pointers mark the level on the scales: UV 0-11, pollen low, moderate, high.
+            y = widgetMgr.showImageAt(imgUvIndex, x, y, "", Nothing)
+            widgetMgr.showImageAt(imgUvIndexPointer, x + imgUvIndex.Width * Math.Min(Val(currentUvIndex), 11) / 11 - imgUvIndexPointer.Width / 2, y, "", Nothing)
+            widgetMgr.showTextAt("UV index " & currentUvIndex, fntTodayInfo, x + imgUvIndex.Width + MARGIN, MARGIN, WidthWidget, 1, True)
+            y += imgUvIndexPointer.Height + MARGIN
+            widgetMgr.showImageAt(imgAirQuality, x, y, "", Nothing)
+            widgetMgr.showTextAt("Air quality: " & airQuality, fntTodayInfo, x + imgAirQuality.Width + MARGIN, y, WidthWidget, 1, True)
+            y += imgAirQuality.Height + MARGIN
+            Dim yPollen As Integer = widgetMgr.showImageAt(imgPollen, x, y, "", Nothing)
+            Dim level As Integer = Array.IndexOf({"low", "moderate", "high"}, LCase(treePollen)) + 1
+            widgetMgr.showImageAt(imgPollenPointer, x + imgPollen.Width * level / 3 - imgPollenPointer.Width, yPollen, "", Nothing)
+            widgetMgr.showTextAt("Pollen: trees " & treePollen & ", weeds " & weedPollen & ", mold " & moldPollen & ", grass " & grassPollen, _
+                                 fntTodayInfo, x + imgPollen.Width + MARGIN, y, WidthWidget - x - imgPollen.Width - MARGIN * 3 - imgUpdate.Width, 3, False)
+        End If
+        widgetMgr.showTextAt("[X]", fntCity, WidthWidget - MARGIN - widgetMgr.getTextWidth("[X]", fntCity), MARGIN, WidthWidget, 1, True, "CLOSE_PANEL", Nothing)
+    End Sub
 
     Public Sub DisposeWidget()
         Try
@@ -249,6 +490,12 @@ Public Class Widget
 
         log.log(4, "Start updating weather")
 
+        ' Every city to update is counted before the first updater starts, so that no callback
+        ' can find the run complete early.
+        For i = 0 To numLocations - 1
+            If locations(i) <> "" Then numCitiesUpdating += 1
+        Next
+
         ' Each pass picks the location with the oldest update time
         For i = 0 To numLocations - 1
             ' Linear scan for the oldest time; ties keep the lowest index. Example: times 10:00,
@@ -268,7 +515,6 @@ Public Class Widget
             'Update the city if the location is not empty, else go to the next city
             If locations(indexCurrentMinUpdateTime) <> "" Then
                 log.log(4, "Update thread for location: " & locations(indexCurrentMinUpdateTime))
-                numCitiesUpdating += 1
                 Dim w As New WeatherUpdater(indexCurrentMinUpdateTime, locations(indexCurrentMinUpdateTime), unit, updateOnly, updateType, dirWidget, AddressOf weatherUpdaterHandler, log)
                 Dim t As New Thread(AddressOf w.update)
                 t.Start()
@@ -309,7 +555,7 @@ Public Class Widget
             ' thread can call back.
             If numCitiesUpdated >= numCitiesUpdating Then
                 ' Done updating: update the list of cities to be stored in the cities.txt file
-                Dim wSet As New WidgetSettings(dirWidget & "\cities.txt")
+                Dim wSet As New WidgetSettings(dirWidget & "/cities.txt")
                 ' The file is rewritten from scratch with only the slots that returned a city name
                 ' this run. Slots that failed or were skipped are dropped from it.
                 wSet.clearSettings()

@@ -42,6 +42,18 @@ Public Module Host
         widget.ClickOnWidget(Position(widget), New Point(x, y))
     End Sub
 
+    ''' <summary>The click areas the widget's manager holds now, as (id, rectangle, info).</summary>
+    Public Function Areas(ByVal widget As Object) As List(Of Tuple(Of String, Rectangle, Object))
+        Dim list As IEnumerable = GetField(GetField(widget, "widgetMgr"), "areas")
+        Return list.Cast(Of Object).Select(Function(a) Tuple.Create(CStr(a.Item1), CType(a.Item2, Rectangle), a.Item3.getInfo())).ToList()
+    End Function
+
+    ''' <summary>Taps the middle of the last drawn area with this id, or whose id and info pass the test.</summary>
+    Public Sub TapId(ByVal widget As Object, ByVal id As String, Optional ByVal test As Func(Of String, Object, Boolean) = Nothing)
+        Dim area As Rectangle = Areas(widget).Last(Function(a) If(test Is Nothing, a.Item1 = id, a.Item1.StartsWith(id) AndAlso test(a.Item1, a.Item3))).Item2
+        Tap(widget, area.X + area.Width \ 2, area.Y + area.Height \ 2)
+    End Sub
+
     Public Function GetField(ByVal obj As Object, ByVal name As String) As Object
         Return obj.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(obj)
     End Function

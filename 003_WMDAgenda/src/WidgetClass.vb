@@ -14,8 +14,8 @@ Public Class Widget
 
 
     'Paths, Settings, Images, Fonts
-    Dim DirWidget As String
-    Dim BaseDirGfx As String 'The screen orientation
+    Dim DirWidget As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
+    Dim BaseDirGfx As String = DirWidget & "/gfx" 'The screen orientation
     Dim WidthWidget As Integer
     Dim HeightWidget As Integer
     ''' <summary>
@@ -29,7 +29,7 @@ Public Class Widget
     Dim LastFocus As DateTime
     Dim LastWeatherUpdateVerification As DateTime
     Dim bmpApp As Bitmap
-    Dim init As Boolean
+    Dim init As Boolean = True
     Dim showLogo As Boolean
 
     Dim imgNew As Bitmap
@@ -166,7 +166,7 @@ Public Class Widget
     Private Const FUNCTION_SETTINGS As Integer = 1
     Private Const VIEW_AGENDA As Integer = 1
     Private Const VIEW_TASKS As Integer = 2
-    Private currentView As Integer
+    Private currentView As Integer = VIEW_AGENDA
     Private previousView As Integer
 
     'For daysAhead views
@@ -230,14 +230,14 @@ Public Class Widget
             ' Two signature names are tried against the same unlock.txt, and a match on either one
             ' unlocks the widget.
             Dim unlock As New WmdUnlockVerification("WMD-WIDGETS", log)
-            Dim verify As Integer = unlock.verifySignature(DirWidget & "\unlock.txt", "WMD-WIDGETS")
+            Dim verify As Integer = unlock.verifySignature(DirWidget & "/unlock.txt", "WMD-WIDGETS")
             If (verify = UnlockErrorCode.Unlocked) Then
                 isUnlocked = True
             End If
 
             If isUnlocked = False Then
                 unlock = New WmdUnlockVerification("WMD-AGENDA", log)
-                verify = unlock.verifySignature(DirWidget & "\unlock.txt", "WMD-AGENDA")
+                verify = unlock.verifySignature(DirWidget & "/unlock.txt", "WMD-AGENDA")
                 If (verify = UnlockErrorCode.Unlocked) Then
                     isUnlocked = True
                 End If
@@ -262,11 +262,11 @@ Public Class Widget
             scale = Math.Max(scaleWidth, scaleHeight)
 
 
-            Dim mySettings As New WidgetSettings(DirWidget & "\settings.txt")
+            Dim mySettings As New WidgetSettings(DirWidget & "/settings.txt")
 
             ' A log with level "none" exists from here on. The later log.log calls not guarded by
             ' isLogging therefore always have an object.
-            log = New DebugLog(DirWidget & "\Log.txt", 100, "none")
+            log = New DebugLog(DirWidget & "/Log.txt", 100, "none")
             Dim debugLevel As String = LCase(mySettings.getSetting("debugLevel", "none"))
             Dim askForDebug As String = LCase(mySettings.getSetting("askForDebug", "yes"))
 
@@ -279,14 +279,14 @@ Public Class Widget
 
                 If (dialogRes = MsgBoxResult.Yes) Then
                     log = Nothing
-                    log = New DebugLog(DirWidget & "\Log.txt", 100, debugLevel) 'Clears the log
+                    log = New DebugLog(DirWidget & "/Log.txt", 100, debugLevel) 'Clears the log
                     isLogging = True
                 End If
             End If
 
             ' The "skin" setting picks the folder from which every image and the skin settings
             ' below are read.
-            DirGfx = BaseDirGfx & "\" & mySettings.getSetting("skin", "transparent")
+            DirGfx = BaseDirGfx & "/" & mySettings.getSetting("skin", "transparent")
 
             showWeather = CBool(mySettings.getSetting("showWeather", "no"))
             If isLogging Then
@@ -319,11 +319,11 @@ Public Class Widget
                             ' Keeps the path up to and including the backslash before the widget
                             ' folder, then appends the sibling folder name. "\Widgets\WMDAgenda"
                             ' gives "\Widgets\ZalsaTra".
-                            zalsaTraDir = Mid(DirWidget, 1, InStr(LCase(DirWidget), "\wmdagenda")) & "ZalsaTra"
+                            zalsaTraDir = Mid(DirWidget, 1, InStr(LCase(DirWidget), "/wmdagenda")) & "ZalsaTra"
                             log.log(DebugLog.LOG_DEBUG, "ZalsaTra dir = " & zalsaTraDir)
 
                             If (System.IO.Directory.Exists(zalsaTraDir)) Then
-                                Dim zalsaTraSettings As New WidgetSettings(zalsaTraDir & "\settings.txt")
+                                Dim zalsaTraSettings As New WidgetSettings(zalsaTraDir & "/settings.txt")
                                 zalsaTraUnit = zalsaTraSettings.getSetting("Unit", "C")
 
                                 'If everything seems to be in order, then zalsaTra is usable
@@ -387,44 +387,45 @@ Public Class Widget
             showOverdueTasks = CBool(mySettings.getSetting("showOverdueTasksInAgenda", "no"))
 
 
-            ' If any of these eight images is missing, hasError is set and none of the header
+            ' If any of these nine images is missing, hasError is set and none of the header
             ' images is loaded.
-            If Not File.Exists(DirGfx & "\back.png") Or _
-            Not File.Exists(DirGfx & "\calendar.png") Or _
-            Not File.Exists(DirGfx & "\new.png") Or _
-            Not File.Exists(DirGfx & "\taskDelete.png") Or _
-            Not File.Exists(DirGfx & "\taskComplete.png") Or _
-            Not File.Exists(DirGfx & "\taskNotComplete.png") Or _
-            Not File.Exists(DirGfx & "\update.png") Or _
-            Not File.Exists(DirGfx & "\tasks.png") Then
+            If Not File.Exists(DirGfx & "/back.png") Or _
+            Not File.Exists(DirGfx & "/warning.png") Or _
+            Not File.Exists(DirGfx & "/calendar.png") Or _
+            Not File.Exists(DirGfx & "/new.png") Or _
+            Not File.Exists(DirGfx & "/taskDelete.png") Or _
+            Not File.Exists(DirGfx & "/taskComplete.png") Or _
+            Not File.Exists(DirGfx & "/taskNotComplete.png") Or _
+            Not File.Exists(DirGfx & "/update.png") Or _
+            Not File.Exists(DirGfx & "/tasks.png") Then
                 MsgBox("One of the skin's images is missing! The widget cannot be initialized.", MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "WMD-Agenda")
                 Me.hasError = True
             Else
-                imgBack = New Bitmap(DirGfx & "\back.png")
-                imgCalendar = New Bitmap(DirGfx & "\calendar.png")
-                imgNew = New Bitmap(DirGfx & "\new.png")
-                imgTaskDelete = New Bitmap(DirGfx & "\taskDelete.png")
-                imgTaskComplete = New Bitmap(DirGfx & "\taskComplete.png")
-                imgTaskNotComplete = New Bitmap(DirGfx & "\taskNotComplete.png")
-                imgTasks = New Bitmap(DirGfx & "\tasks.png")
-                imgUpdate = New Bitmap(DirGfx & "\update.png")
-                imgWarning = New Bitmap(DirGfx & "\warning.png")
+                imgBack = New Bitmap(DirGfx & "/back.png")
+                imgCalendar = New Bitmap(DirGfx & "/calendar.png")
+                imgNew = New Bitmap(DirGfx & "/new.png")
+                imgTaskDelete = New Bitmap(DirGfx & "/taskDelete.png")
+                imgTaskComplete = New Bitmap(DirGfx & "/taskComplete.png")
+                imgTaskNotComplete = New Bitmap(DirGfx & "/taskNotComplete.png")
+                imgTasks = New Bitmap(DirGfx & "/tasks.png")
+                imgUpdate = New Bitmap(DirGfx & "/update.png")
+                imgWarning = New Bitmap(DirGfx & "/warning.png")
             End If
 
             If showAppointmentType Then
                 ' All five icons are required. If one is missing the feature is turned off, since
                 ' drawing reads the widths and heights of these bitmaps.
-                If File.Exists(DirGfx & "\IcoAllDayAppointment.png") And _
-                File.Exists(DirGfx & "\IcoAppointment.png") And _
-                File.Exists(DirGfx & "\IcoRecurringAppointment.png") And _
-                File.Exists(DirGfx & "\IcoAllDayRecurringAppointment.png") And _
-                File.Exists(DirGfx & "\IcoTask.png") Then
+                If File.Exists(DirGfx & "/IcoAllDayAppointment.png") And _
+                File.Exists(DirGfx & "/IcoAppointment.png") And _
+                File.Exists(DirGfx & "/IcoRecurringAppointment.png") And _
+                File.Exists(DirGfx & "/IcoAllDayRecurringAppointment.png") And _
+                File.Exists(DirGfx & "/IcoTask.png") Then
 
-                    imgIcoAllDayAppointment = New Bitmap(DirGfx & "\IcoAllDayAppointment.png")
-                    imgIcoAppointment = New Bitmap(DirGfx & "\IcoAppointment.png")
-                    imgIcoRecurringAppointment = New Bitmap(DirGfx & "\IcoRecurringAppointment.png")
-                    imgIcoAllDayRecurringAppointment = New Bitmap(DirGfx & "\IcoAllDayRecurringAppointment.png")
-                    imgIcoTask = New Bitmap(DirGfx & "\IcoTask.png")
+                    imgIcoAllDayAppointment = New Bitmap(DirGfx & "/IcoAllDayAppointment.png")
+                    imgIcoAppointment = New Bitmap(DirGfx & "/IcoAppointment.png")
+                    imgIcoRecurringAppointment = New Bitmap(DirGfx & "/IcoRecurringAppointment.png")
+                    imgIcoAllDayRecurringAppointment = New Bitmap(DirGfx & "/IcoAllDayRecurringAppointment.png")
+                    imgIcoTask = New Bitmap(DirGfx & "/IcoTask.png")
                 Else
                     showAppointmentType = False
                 End If
@@ -438,7 +439,7 @@ Public Class Widget
             Dim settingsSkin As String
             ' Display and font settings come from the skin folder, not from the widget's
             ' settings.txt.
-            Dim stgSkin As WidgetSettings = New WidgetSettings(DirGfx & "\settings.txt")
+            Dim stgSkin As WidgetSettings = New WidgetSettings(DirGfx & "/settings.txt")
 
             showUpdateTime = CBool(stgSkin.getSetting("showUpdateTime", "yes"))
             showIcons = CBool(stgSkin.getSetting("showIcons", "yes"))
@@ -586,7 +587,7 @@ Public Class Widget
             settingsSkin = stgSkin.getSetting("background", "background.png")
             ' The background image sets the widget size; WidthWidget and HeightWidget, and so
             ' GetDimension, follow it.
-            BGApp = New Bitmap(DirGfx & "\" & settingsSkin)
+            BGApp = New Bitmap(DirGfx & "/" & settingsSkin)
 
 
             WidthWidget = BGApp.Width
@@ -597,11 +598,11 @@ Public Class Widget
             panelsSupported = True
 
             Try
-                imgPanel = New Bitmap(DirGfx & "\panelBgCalendar.png")
+                imgPanel = New Bitmap(DirGfx & "/panelBgCalendar.png")
                 ' The close image is loaded only if the panel background is smaller than the
                 ' widget in both directions.
                 If imgPanel.Width < BGApp.Width And imgPanel.Height < BGApp.Height Then
-                    imgPanelClose = New Bitmap(DirGfx & "\panelClose.png")
+                    imgPanelClose = New Bitmap(DirGfx & "/panelClose.png")
                     panelsSupported = True
                 End If
             Catch ex As Exception
@@ -702,7 +703,7 @@ Public Class Widget
                 End If
 
                 'add updates
-                updateMgr.canUpdate(False, New LogoInfo(DirGfx & "\logo.png", "WMD-AGENDA 3.2", "Initializing...", "http://widgets.example/home", widgetMgr, g, IA, Position))
+                updateMgr.canUpdate(False, New LogoInfo(DirGfx & "/logo.png", "WMD-AGENDA 3.2", "Initializing...", "http://widgets.example/home", widgetMgr, g, IA, Position))
             End If
 
 
@@ -755,11 +756,11 @@ Public Class Widget
                         log.log(DebugLog.LOG_DEBUG, "Verify if wmd-weather updated")
                         LastWeatherUpdateVerification = Now 'Don't update every second :-)
 
-                        If zalsaTraLocation <> "" AndAlso System.IO.File.Exists(zalsaTraDir & "\" & wmdCity & ".txt") Then
+                        If zalsaTraLocation <> "" AndAlso System.IO.File.Exists(zalsaTraDir & "/" & wmdCity & ".txt") Then
                             ' Times are compared as strings, so only changes of a second or more
                             ' count.
-                            If zalsaTraLastUpdated.ToString <> System.IO.File.GetLastWriteTime(zalsaTraDir & "\" & wmdCity & ".txt").ToString Then
-                                zalsaTraLastUpdated = System.IO.File.GetLastWriteTime(zalsaTraDir & "\" & wmdCity & ".txt")
+                            If zalsaTraLastUpdated.ToString <> System.IO.File.GetLastWriteTime(zalsaTraDir & "/" & wmdCity & ".txt").ToString Then
+                                zalsaTraLastUpdated = System.IO.File.GetLastWriteTime(zalsaTraDir & "/" & wmdCity & ".txt")
 
                                 Dim wUpdater As New WeatherUpdater(0, zalsaTraLocation, zalsaTraUnit, False, "no_update", zalsaTraDir, Nothing, log)
                                 zalsaTraInfo = wUpdater.getLatest
@@ -1036,7 +1037,7 @@ Public Class Widget
 
                                                 ' Weather is drawn under the date label only when
                                                 ' that label was drawn (liX > 0).
-                                                If liX > 0 And (weatherAvailable Or useZalsaTra) Then
+                                                If liX > 0 And (weatherAvailable Or (useZalsaTra And zalsaTraInfo IsNot Nothing)) Then
                                                     If useZalsaTra Then
                                                         '------------------------------------------------------------
                                                         'Draw weather info from ZalsaTra
@@ -1081,7 +1082,7 @@ Public Class Widget
                                                             l_wfc = zalsaTraInfo.forecast(todayForecastIndex)
                                                             If Not l_wfc Is Nothing Then
                                                                 Dim imgForecast As Bitmap
-                                                                imgForecast = New Bitmap(zalsaTraDir & "\gfx\" & l_wfc.dayIcon & ".png")
+                                                                imgForecast = New Bitmap(zalsaTraDir & "/gfx/" & l_wfc.dayIcon & ".png")
 
                                                                 'Draw weather
                                                                 liX = widgetMgr.showImageAt(imgForecast, 5, liX - 9, 55, "WMD_WEATHER_DETAILS" & d.Day, l_wfc)
@@ -1294,9 +1295,8 @@ Public Class Widget
                                                                     ' starting before the previous timed appointment
                                                                     ' ends means the two overlap. Only the immediately
                                                                     ' previous one is compared.
-                                                                    userMargin = userMargin - imgWarning.Width + imgTaskComplete.Width
-                                                                    widgetMgr.showImageAt(imgWarning, WidthWidget - userMargin, headY, "", Nothing)
-                                                                    userMargin = userMargin - 5
+                                                                    widgetMgr.showImageAt(imgWarning, WidthWidget - imgWarning.Width - userMargin, headY, "", Nothing)
+                                                                    userMargin = userMargin + imgWarning.Width + 5
                                                                 End If
 
                                                                 ' All-day events neither trigger nor feed the
@@ -1437,13 +1437,13 @@ Public Class Widget
 
                                                                 allTasks = True
 
+                                                                If headY = -1 Then Exit For
+
                                                                 ' The row height is the taller of the text and the
                                                                 ' icons.
                                                                 If rowDelete > headY Then
                                                                     headY = rowDelete
                                                                 End If
-
-                                                                If headY = -1 Then Exit For
                                                             End If
 
                                                         Catch
@@ -1787,12 +1787,12 @@ Public Class Widget
 
 
     ''' <summary>
-    ''' Only the 12-hour pattern gets a suffix, "a" before noon and "p" otherwise, because "hh"
-    ''' alone carries no AM/PM.
+    ''' Only the 12-hour pattern gets a suffix, "a" from midnight to before noon and "p" otherwise,
+    ''' because "hh" alone carries no AM/PM.
     ''' </summary>
     Function formatTime(ByVal t As DateTime, ByVal timeFormat As String) As Object
         If timeFormat = "hh:mm" Then
-            If t > New DateTime(t.Year, t.Month, t.Day, 0, 0, 0) And t < New DateTime(t.Year, t.Month, t.Day, 11, 59, 59) Then
+            If t.Hour < 12 Then
                 Return t.ToString(timeFormat) + "a"
             Else
                 Return t.ToString(timeFormat) + "p"
@@ -1826,11 +1826,12 @@ Public Class Widget
                 ' This exact id comes from the Delete button in panelDeleteAppointment, and info
                 ' carries the Appointment shown in that panel.
                 Dim a As Appointment = info.getInfo
-                ' The item is taken out of the cached list for its start day before the store
-                ' delete. The redraw triggered by closing the panel then no longer draws it, even
-                ' before the next refresh.
-                Dim apps As System.Collections.ArrayList = Me.appList.getAppointments(a.Start)
-                apps.Remove(a)
+                ' The item is taken out of the cached day lists (one that began on an earlier day
+                ' is filed under today) before the store delete. The redraw triggered by closing
+                ' the panel then no longer draws it, even before the next refresh.
+                For Each day As DateTime In Me.appList.getDates
+                    Me.appList.getAppointments(day).Remove(a)
+                Next
                 a.Delete()
                 'try to redraw
                 Me.currentPanel = PANEL_NONE
@@ -2021,7 +2022,7 @@ Public Class Widget
 
                 Try
 
-                    Dim imgWait As New Bitmap(DirGfx & "\wait.png")
+                    Dim imgWait As New Bitmap(DirGfx & "/wait.png")
                     widgetMgr.clearClickAreas()
                     Me.widgetMgr.showImageAt(imgWait, (Me.WidthWidget - imgWait.Width) / 2, (Me.HeightWidget - imgWait.Height) / 2, "", Nothing)
                 Catch ex As Exception
@@ -2115,7 +2116,7 @@ Public Class Widget
 
             If Not (wMgr Is Nothing) Then
 
-                Dim imgPanel As Image = New Bitmap(Me.DirGfx & "\panelBgDialog.png")
+                Dim imgPanel As Image = New Bitmap(Me.DirGfx & "/panelBgDialog.png")
                 ' Centered in the widget: a 240 px wide widget and a 200 px panel give x = 20.
                 Dim x As Double = (Me.BGApp.Width - imgPanel.Width) / 2
                 Dim y As Double = (Me.BGApp.Height - imgPanel.Height) / 2
@@ -2139,7 +2140,7 @@ Public Class Widget
                 ' releases it.
                 If Me.imgButton Is Nothing Then
                     'Load button image because first time loading
-                    Me.imgButton = New Bitmap(Me.DirGfx & "\button.png")
+                    Me.imgButton = New Bitmap(Me.DirGfx & "/button.png")
 
                 End If
 
@@ -2170,7 +2171,7 @@ Public Class Widget
         Try
 
             If Not (wMgr Is Nothing) Then
-                Dim imgPanel As Image = New Bitmap(Me.DirGfx & "\panelBgDialog.png")
+                Dim imgPanel As Image = New Bitmap(Me.DirGfx & "/panelBgDialog.png")
                 Dim x As Double = (Me.BGApp.Width - imgPanel.Width) / 2
                 Dim y As Double = (Me.BGApp.Height - imgPanel.Height) / 2
 
@@ -2189,7 +2190,7 @@ Public Class Widget
 
                 If Me.imgButton Is Nothing Then
                     'Load button image because first time loading
-                    Me.imgButton = New Bitmap(Me.DirGfx & "\button.png")
+                    Me.imgButton = New Bitmap(Me.DirGfx & "/button.png")
 
                 End If
 
@@ -2236,7 +2237,7 @@ Public Class Widget
                 Dim clickY As Int32
 
 
-                imgPanel = New Bitmap(Me.DirGfx & "\panelBgDialog.png")
+                imgPanel = New Bitmap(Me.DirGfx & "/panelBgDialog.png")
 
                 x = (Me.BGApp.Width - imgPanel.Width) / 2
                 y = (Me.BGApp.Height - imgPanel.Height) / 2
@@ -2258,7 +2259,7 @@ Public Class Widget
 
                 If Me.imgButton Is Nothing Then
                     'Load button image because it is first time loading
-                    Me.imgButton = New Bitmap(Me.DirGfx & "\button.png")
+                    Me.imgButton = New Bitmap(Me.DirGfx & "/button.png")
 
                 End If
 
@@ -2294,7 +2295,7 @@ Public Class Widget
 
                 If Me.imgButton Is Nothing Then
                     'Load button image because first time loading
-                    Me.imgButton = New Bitmap(Me.DirGfx & "\button.png")
+                    Me.imgButton = New Bitmap(Me.DirGfx & "/button.png")
 
                 End If
 
@@ -2368,7 +2369,7 @@ Public Class Widget
                 Dim clickY As Int32
 
                 If Not (wMgr Is Nothing) Then
-                    imgPanel = New Bitmap(Me.DirGfx & "\panelBgDialog.png")
+                    imgPanel = New Bitmap(Me.DirGfx & "/panelBgDialog.png")
 
                     x = (Me.BGApp.Width - imgPanel.Width) / 2
                     y = (Me.BGApp.Height - imgPanel.Height) / 2
@@ -2380,7 +2381,7 @@ Public Class Widget
                     clickY = y
 
                     'Draws a big icon
-                    imgGrid = New Bitmap(Me.zalsaTraDir & "\gfx\" & weatherInfo.dayIcon & ".png")
+                    imgGrid = New Bitmap(Me.zalsaTraDir & "/gfx/" & weatherInfo.dayIcon & ".png")
 
                     Dim yTemps As Int32 = y
 
@@ -2390,7 +2391,7 @@ Public Class Widget
 
                     If Me.imgButton Is Nothing Then
                         'Load button image because it is first time loading
-                        Me.imgButton = New Bitmap(Me.DirGfx & "\button.png")
+                        Me.imgButton = New Bitmap(Me.DirGfx & "/button.png")
 
                     End If
 
@@ -2700,8 +2701,8 @@ Public Class Widget
                 logBuffer = logBuffer & vbCrLf & log.log(DebugLog.LOG_ERROR, "Error getting tasks: " & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, False)
             End If
 
-            outlook.Dispose()
-            outlook = Nothing
+            outlookTasks.Dispose()
+            outlookTasks = Nothing
         End Try
 
         Return val
@@ -2893,7 +2894,7 @@ Public Class Widget
                     For i As Int32 = 1 To System.DateTime.DaysInMonth(Me.currentMonth.Year, Me.currentMonth.Month)
                         ' Today is drawn in fntPanelDayOfMonth, and other days with appointments
                         ' in fntPanelDayWithAppointment.
-                        If i = Now.Day And Me.currentMonth.Month = Now.Month Then
+                        If i = Now.Day And Me.currentMonth.Month = Now.Month And Me.currentMonth.Year = Now.Year Then
                             wMgr.showTextAt(i, Me.fntPanelDayOfMonth, x, y, widthDay, 1, False, "DAY_" & i, New DateTime(Me.currentMonth.Year, Me.currentMonth.Month, i))
                         ElseIf appWithinMonth.Contains(i) Then
                             wMgr.showTextAt(i, Me.fntPanelDayWithAppointment, x, y, widthDay, 1, False, "DAY_" & i, New DateTime(Me.currentMonth.Year, Me.currentMonth.Month, i))
@@ -2933,10 +2934,10 @@ Public Class Widget
             Try
 
                 Dim opDays As New ArrayList()
-                ' Month bounds run from the first to the last day, both at midnight.
+                ' Month bounds run from the first day's midnight to the end of the last day.
                 Dim minDate As New DateTime(y, m, 1)
                 Dim daysInMonth As Integer = System.DateTime.DaysInMonth(y, m)
-                Dim maxDate As DateTime = New DateTime(y, m, System.DateTime.DaysInMonth(y, m))
+                Dim maxDate As DateTime = New DateTime(y, m, System.DateTime.DaysInMonth(y, m), 23, 59, 59)
                 Dim recurringApps As ArrayList = New ArrayList()
                 Dim apts As AppointmentCollection
                 apts = outlook.Appointments.Items
@@ -3111,11 +3112,7 @@ Public Class Widget
 
         Public Function contains(ByVal d As DateTime)
             Dim valDate As New DateTime(d.Year, d.Month, d.Day)
-            If _dict.ContainsKey(valDate) Then
-                contains = True
-            End If
-
-            contains = False
+            contains = _dict.ContainsKey(valDate)
         End Function
 
         Public Function getDates() As Dictionary(Of String, ArrayList).KeyCollection
@@ -3172,7 +3169,9 @@ Public Class Widget
                     isEarlier = ap1.Start.Minute < ap2.Start.Minute
                 End If
 
-                Return isEarlier
+                If isEarlier Then Return -1
+                If ap1.Start.Hour = ap2.Start.Hour And ap1.Start.Minute = ap2.Start.Minute Then Return 0
+                Return 1
             Catch ex As Exception
                 Return 0
             End Try
@@ -3214,11 +3213,7 @@ Public Class Widget
         Public Function contains(ByVal d As DateTime) As Boolean
             Dim valDate As New DateTime(d.Year, d.Month, d.Day)
 
-            If _dict.ContainsKey(valDate) Then
-                contains = True
-            End If
-
-            contains = False
+            contains = _dict.ContainsKey(valDate)
         End Function
 
         Public Sub remove(ByVal d As DateTime, ByVal t As Task)
@@ -3257,7 +3252,7 @@ Public Class Widget
         Dim _gorapsWeatherKey As Microsoft.Win32.RegistryKey
         Dim _weatherInfo As New Dictionary(Of DateTime, GorapsWeatherItem)
         Dim _hasWeatherInfo As Boolean = False
-        Dim _gorapsWeatherDir = "\GORAPSWeather"
+        Dim _gorapsWeatherDir = "/GORAPSWeather"
         Dim _updateTime As DateTime = DateTime.MinValue
         Dim _previousUpdateTime As DateTime
 
@@ -3285,7 +3280,7 @@ Public Class Widget
             _log = log
             ' The weather folder is looked for next to the widget's folder. Without it nothing is
             ' read and hasWeatherInfo stays False.
-            widgetPath = Left(widgetPath, widgetPath.LastIndexOf("\"))
+            widgetPath = Left(widgetPath, widgetPath.LastIndexOf("/"))
             If System.IO.Directory.Exists(widgetPath & _gorapsWeatherDir) Then
                 _gorapsWeatherDir = widgetPath & _gorapsWeatherDir
 
@@ -3329,9 +3324,10 @@ Public Class Widget
                         ' The description is split at "feels": the text before it plus the current
                         ' temperature, and separately the rest from "feels" on.
                         Dim element As Integer = currentDescription.IndexOf("feels")
+                        If element < 0 Then element = currentDescription.Length
 
                         _shortString1 = Trim(Left(currentDescription, element)) & " " & dsc.GetValue("CurrentTemp2")
-                        _shortString2 = Mid(currentDescription, element)
+                        _shortString2 = Mid(currentDescription, element + 1)
 
                         Dim w As Array = other.Split(","c)
                         For Each sub_element As String In w
@@ -3428,16 +3424,16 @@ Public Class Widget
                             End If
 
                             ' The last 8 characters hold the time: "07:45 pm" gives minutes 45 and
-                            ' hours 7 + 12 = 19.
+                            ' hours 7 + 12 = 19; "12:10 am" gives 0 and "12:10 pm" 12.
                             l_time = Right(l_time, 8)
 
                             Dim minutes As Integer = Mid(l_time, 4, 2)
                             Dim hours As Integer
 
                             If LCase(Right(l_time, 2)) = "am" Then
-                                hours = Left(l_time, 2)
+                                hours = Left(l_time, 2) Mod 12
                             Else
-                                hours = Left(l_time, 2) + 12
+                                hours = Left(l_time, 2) Mod 12 + 12
                             End If
 
                             'Retrieves date
@@ -3519,11 +3515,11 @@ Public Class Widget
         End Function
 
         Public Function getIconPath(ByVal icon As String) As String
-            Return _gorapsWeatherDir & "\gfx\" & icon & ".png"
+            Return _gorapsWeatherDir & "/gfx/" & icon & ".png"
         End Function
 
         Public Function getUpdateScript() As String
-            Return _gorapsWeatherDir & "\" & "GorapsWeather.mscr"
+            Return _gorapsWeatherDir & "/" & "GorapsWeather.mscr"
         End Function
 
     End Class

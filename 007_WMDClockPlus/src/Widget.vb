@@ -286,7 +286,7 @@ Public Class Widget
         Private _gorapsWeatherKey As RegistryKey
         Private _weatherInfo As New Dictionary(Of DateTime, GorapsWeatherItem)
         Private _hasWeatherInfo As Boolean = False
-        Private _gorapsWeatherDir As Object = "\GORAPSWeather"
+        Private _gorapsWeatherDir As Object = "/GORAPSWeather"
         Private _updateTime As DateTime = DateTime.MinValue
         Private _previousUpdateTime As DateTime
         Private _shortString1 As String = ""
@@ -307,10 +307,10 @@ Public Class Widget
         Public currentCity As String = "City unknown"
 
         Public Sub New(ByVal widgetPath As String, ByVal weatherScript As String, ByVal weatherRegKey As String, ByVal log As DebugLog)
-            ' Keeps everything before the last backslash, so the weather folder is looked for
-            ' beside the widget folder. A path without a backslash makes LastIndexOf return -1,
+            ' Keeps everything before the last slash, so the weather folder is looked for
+            ' beside the widget folder. A path without a slash makes LastIndexOf return -1,
             ' which Left rejects with an exception.
-            widgetPath = Left(widgetPath, widgetPath.LastIndexOf("\"))
+            widgetPath = Left(widgetPath, widgetPath.LastIndexOf("/"))
 
             ' Without the weather folder, the script, registry key and log stay Nothing and no
             ' data is read. hasWeatherInfo then stays False and getUpdateTime returns MaxValue.
@@ -321,7 +321,7 @@ Public Class Widget
                 ' Either Nothing or an empty string falls back to the default script inside the
                 ' weather folder.
                 If _weatherScript Is Nothing Or _weatherScript = "" Then
-                    _weatherScript = _gorapsWeatherDir & "\" & "GorapsWeather.mscr"
+                    _weatherScript = _gorapsWeatherDir & "/" & "GorapsWeather.mscr"
                 End If
 
                 _weatherRegKey = weatherRegKey
@@ -369,12 +369,12 @@ Public Class Widget
                         currentWind = key.GetValue("Winds")
                         sOther = key.GetValue("Other")
 
-                        ' _shortString1 is the text before "feels" followed by CurrentTemp2. Mid
-                        ' is 1-based while IndexOf is 0-based, so _shortString2 starts one
-                        ' character before "feels".
+                        ' _shortString1 is the text before "feels" followed by CurrentTemp2, and
+                        ' _shortString2 the rest from "feels" on (empty without it).
                         Dim intFeels As Integer = currentDescription.IndexOf("feels")
+                        If intFeels < 0 Then intFeels = currentDescription.Length
                         _shortString1 = Trim(Left(currentDescription, intFeels)) & " " & key.GetValue("CurrentTemp2")
-                        _shortString2 = Mid(currentDescription, intFeels)
+                        _shortString2 = Mid(currentDescription, intFeels + 1)
 
                         ' Other is a comma-separated list. Only the entry starting with Humidity
                         ' is kept, and if several match, the last one wins.
@@ -480,16 +480,16 @@ Public Class Widget
                         End If
 
                         ' The last 8 characters must be "hh:mm am" or "hh:mm pm". "07:45 pm" gives
-                        ' minute 45 and hour 7 + 12 = 19. Anything not ending in "am" is treated
-                        ' as pm.
+                        ' minute 45 and hour 7 + 12 = 19, "12:10 am" hour 0 and "12:10 pm" 12.
+                        ' Anything not ending in "am" is treated as pm.
                         sTemp = Right(sTemp, 8)
 
                         Dim iMin As Integer = Mid(sTemp, 4, 2)
                         Dim iHour As Integer
                         If (LCase(Right(sTemp, 2)) = "am") Then
-                            iHour = Left(sTemp, 2)
+                            iHour = Left(sTemp, 2) Mod 12
                         Else
-                            iHour = Left(sTemp, 2) + 12
+                            iHour = Left(sTemp, 2) Mod 12 + 12
                         End If
 
                         'Get last day from page3 (last forecast)
@@ -581,7 +581,7 @@ Public Class Widget
         ''' For example, icon "12" gives "&lt;weather folder&gt;\gfx\12.png".
         ''' </summary>
         Public Function getIconPath(ByVal icon As String) As String
-            Return _gorapsWeatherDir & "\gfx\" & icon & ".png"
+            Return _gorapsWeatherDir & "/gfx/" & icon & ".png"
         End Function
 
         Public Function getUpdateScript() As String
@@ -640,6 +640,153 @@ Public Class Widget
             Return _updateScript
         End Function
     End Class
+
+#Region "Public Widget LoadWidget method"
+    ''' <summary>
+    ''' Reads the widget's settings (PathSettingsFile) and its skin (gfx/&lt;skin&gt;/skinSettings.txt):
+    ''' images, layout rectangles, fonts, the three icon lists, the weather source and the programs
+    ''' the taps start; then the unlock state.
+    ''' </summary>
+    Public Sub LoadWidget(ByVal PathSettingsFile As String)
+        Try
+            SettingsFile = PathSettingsFile
+            DirWidget = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
+            DirGfx = DirWidget & "/gfx"
+
+            Dim settings As New WidgetSettings(SettingsFile)
+            log = New DebugLog(DirWidget & "/Log.txt", 100, LCase(settings.getSetting("debugLevel", "none")))
+
+            ' Either the shared WMD-WIDGETS key or this widget's own key unlocks it.
+            For Each name As String In New String() {"WMD-WIDGETS", "WMD-CLOCKPLUS"}
+                If New WmdUnlockVerification(name, log).verifySignature(DirWidget & "/unlock.txt", name) = UnlockErrorCode.Unlocked Then
+                    isUnlocked = True
+                End If
+            Next
+
+            ' Sizes are designed for a 480x640 portrait or 640x480 landscape screen.
+            If SystemState.DisplayRotation = 0 Then
+                scaleWidth = 480 / System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width
+                scaleHeight = 640 / System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height
+            Else
+                scaleWidth = 640 / System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width
+                scaleHeight = 480 / System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height
+            End If
+
+            images = New ArrayList
+            imgCustom = New ArrayList
+
+            DirSkin = DirGfx & "/" & settings.getSetting("skin", "default")
+            Dim skin As New WidgetSettings(DirSkin & "/skinSettings.txt")
+            imgBackground = New Bitmap(DirSkin & "/" & skin.getSetting("background", "background.png"))
+            images.Add(imgBackground)
+            WidthWidget = imgBackground.Width
+            HeightWidget = imgBackground.Height
+            imgClockBackground = New Bitmap(DirSkin & "/" & skin.getSetting("clockBackground", "clockBackground.png"))
+            images.Add(imgClockBackground)
+            imgNextAlarm = New Bitmap(DirSkin & "/" & skin.getSetting("nextAlarm", "nextAlarm.png"))
+            images.Add(imgNextAlarm)
+            imgAm = New Bitmap(DirSkin & "/" & skin.getSetting("am", "am.png"))
+            images.Add(imgAm)
+            imgPm = New Bitmap(DirSkin & "/" & skin.getSetting("pm", "pm.png"))
+            images.Add(imgPm)
+
+            clockBgLeft = getRectangle(skin, "clockBgLeft")
+            clockBgRight = getRectangle(skin, "clockBgRight")
+            clockDigitsLeft = getRectangle(skin, "clockDigitsLeft")
+            clockDigitsRight = getRectangle(skin, "clockDigitsRight")
+            clockAmPm = getRectangle(skin, "clockAmPm")
+            clockDate = getRectangle(skin, "clockDate")
+            alarmText = getRectangle(skin, "alarmText")
+            clockClickZone = getRectangle(skin, "clockClickZone")
+            iconOffset = skin.getSetting("iconOffset", 0)
+            bottomIconsSpacing = skin.getSetting("bottomIconsSpacing", 0)
+
+            fntDate = getFont(skin, "fntDate", 9, "Bold")
+            fntClock = getFont(skin, "fntClock", 40, "Bold")
+            fntSms = getFont(skin, "fntSms", 8, "Bold")
+            fntBattery = getFont(skin, "fntBattery", 8, "Bold")
+            fntBatterySmall = getFont(skin, "fntBatterySmall", 6, "Regular")
+            fntAlarm = getFont(skin, "fntAlarm", 7, "Regular")
+            fntUnlockInfo = getFont(skin, "fntUnlockInfo", 7, "Regular")
+            fntPanel = getFont(skin, "fntPanel", 8, "Regular")
+            fntClockAmPm = getFont(skin, "fntClockAmPm", 7, "Bold")
+            fntClockTemps = getFont(skin, "fntClockTemps", 7, "Regular")
+            fntClockCurrentTemp = getFont(skin, "fntClockCurrentTemp", 12, "Bold")
+            fntClockCity = getFont(skin, "fntClockCity", 7, "Bold")
+            fntClockDate = getFont(skin, "fntClockDate", 7, "Regular")
+            fntClockAlarm = getFont(skin, "fntClockAlarm", 7, "Regular")
+            fntWeatherUpdateTime = getFont(skin, "fntWeatherUpdateTime", 6, "Italic")
+
+            showWeather = settings.getSetting("showWeather", "yes")
+            usePanel = settings.getSetting("usePanel", "yes")
+            alarmInClock = settings.getSetting("alarmInClock", "yes")
+            dateInClock = settings.getSetting("dateInClock", "no")
+            dateInClockFormat = settings.getSetting("dateInClockFormat", "dddd d MMMM")
+            showBatteryPct = settings.getSetting("showBatteryPct", "yes")
+            weatherUpdateInterval = settings.getSetting("weatherUpdateInterval", 0)
+            confirmWeatherUpdate = settings.getSetting("confirmWeatherUpdate", "no")
+            wifiExe = settings.getSetting("wifiExe", "")
+            bluetoothExe = settings.getSetting("bluetoothExe", "")
+            alarmExe = settings.getSetting("alarmExe", "")
+            phoneExe = settings.getSetting("phoneExe", "")
+            voiceMailExe = settings.getSetting("voiceMailExe", "")
+            mailInbox = settings.getSetting("mailInbox", "")
+
+            ' Icon lists are comma lists of built-in names or custom icons "image|program;arguments",
+            ' the image relative to the widget folder.
+            leftIcons = getIcons(settings.getSetting("leftIcons", ""))
+            rightIcons = getIcons(settings.getSetting("rightIcons", ""))
+            bottomIcons = getIcons(settings.getSetting("bottomIcons", ""))
+
+            ' The weather comes from ZalsaTra's saved weather (its folder beside this one, its city
+            ' the last "|" part of the location) or else from GorapsWeather, which the draw polls.
+            useZalsaTra = settings.getSetting("useZalsaTra", "no")
+            zalsaTraLocation = settings.getSetting("zalsaTraLocation", "")
+            wmdCity = zalsaTraLocation.Split("|"c).Last()
+            zalsaTraDir = Path.GetDirectoryName(DirWidget) & "/ZalsaTra"
+            zalsaTraUnit = New WidgetSettings(zalsaTraDir & "/settings.txt").getSetting("Unit", "C")
+            If useZalsaTra And (wmdCity = "" Or Not Directory.Exists(zalsaTraDir)) Then useZalsaTra = False
+            If Not useZalsaTra Then
+                weather = New GorapsWeather(DirWidget, settings.getSetting("weatherScript", ""), settings.getSetting("weatherRegKey", ""), log)
+            End If
+            todayForecastIndex = -1
+            lastWeatherRefresh = Date.Now
+
+            profile = New clsNotification()
+            widgetMgr = New WidgetManager(imgBackground, False)
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "LoadWidget() Error")
+        End Try
+    End Sub
+
+    Private Function getFont(ByVal skin As WidgetSettings, ByVal name As String, ByVal size As Integer, ByVal style As String) As WidgetFont
+        Return New WidgetFont(skin.getSetting(name & ".Family", "Tahoma"), skin.getSetting(name & ".Size", size), skin.getSetting(name & ".Style", style), _
+                              skin.getSetting(name & ".Color", "255,255,255"), scaleHeight, skin.getSetting(name & ".Outlined", "no"), skin.getSetting(name & ".Shadowed", "no"))
+    End Function
+
+    ''' <summary>
+    ''' A rectangle "x,y,width,height" of the skin; empty where it is not set.
+    ''' </summary>
+    Private Function getRectangle(ByVal skin As WidgetSettings, ByVal name As String) As Rectangle
+        Dim r() As String = Split(skin.getSetting(name, "0,0,0,0"), ",")
+        Return New Rectangle(r(0), r(1), r(2), r(3))
+    End Function
+
+    Private Function getIcons(ByVal list As String) As ArrayList
+        Dim icons As New ArrayList
+        For Each icon As String In Split(list, ",")
+            icon = Trim(icon)
+            If icon.IndexOf("|") >= 0 Then
+                Dim custom() As String = Split(icon, "|")
+                icons.Add("custom|" & custom(1) & "|" & getImage(DirWidget & "/" & custom(0)))
+            ElseIf icon <> "" Then
+                getImage(icon)
+                icons.Add(icon)
+            End If
+        Next
+        Return icons
+    End Function
+#End Region
 
 #Region "Public Widget DrawSkin method"
     ''' <summary>
@@ -802,12 +949,12 @@ Public Class Widget
 
                 If useZalsaTra Then
                     If zalsaTraLocation <> "" Then
-                        If File.Exists(zalsaTraDir & "\" & wmdCity & ".txt") Then
+                        If File.Exists(zalsaTraDir & "/" & wmdCity & ".txt") Then
                             ' Write times are compared as strings, to the resolution of ToString.
                             ' The file is parsed again only when its write time differs from the
                             ' last one seen.
-                            If zalsaTraLastUpdated.ToString <> File.GetLastWriteTime(zalsaTraDir & "\" & wmdCity & ".txt").ToString Then
-                                zalsaTraLastUpdated = File.GetLastWriteTime(zalsaTraDir & "\" & wmdCity & ".txt")
+                            If zalsaTraLastUpdated.ToString <> File.GetLastWriteTime(zalsaTraDir & "/" & wmdCity & ".txt").ToString Then
+                                zalsaTraLastUpdated = File.GetLastWriteTime(zalsaTraDir & "/" & wmdCity & ".txt")
 
                                 Dim weatherUpdater As New WeatherUpdater(0, zalsaTraLocation, zalsaTraUnit, False, "no_update", zalsaTraDir, Nothing, log)
                                 zalsaTraInfo = weatherUpdater.getLatest
@@ -853,13 +1000,13 @@ Public Class Widget
 
                 ' 12-hour mode is detected from "am" or "pm" in the current culture's long time
                 ' string. Cultures without these keep "HH" digits. At 15:07 the hour becomes 3 and
-                ' is shown as "03"; at 12:30 it stays "12".
+                ' is shown as "03"; at 12:30 it stays "12", and at 00:30 it becomes "12".
                 If Date.Now.ToLongTimeString.ToLower.Contains("am") Then
                     bAmPmStyle = True
                     imgAmPm = imgAm
                     stringAmPm = "am"
-                    If hour >= 12 Then
-                        hour -= 12
+                    If hour = 0 Then
+                        hour = 12
                     End If
                 Else
                     If Date.Now.ToLongTimeString.ToLower.Contains("pm") Then
@@ -970,11 +1117,11 @@ Public Class Widget
                                         ' fresh. Otherwise today's forecast icon is shown with two
                                         ' spaces in place of the temperature.
                                         If showWeatherWeek And zalsaTraInfo.currentIcon <> "" Then
-                                            imgWeather = New Bitmap(zalsaTraDir & "\" & "gfx" & "\" & zalsaTraInfo.currentIcon & ".png")
+                                            imgWeather = New Bitmap(zalsaTraDir & "/" & "gfx" & "/" & zalsaTraInfo.currentIcon & ".png")
                                             currentText = zalsaTraInfo.currentText
                                             sTemp = zalsaTraInfo.currentTemperature
                                         Else
-                                            imgWeather = New Bitmap(zalsaTraDir & "\" & "gfx" & "\" & forecast.dayIcon & ".png")
+                                            imgWeather = New Bitmap(zalsaTraDir & "/" & "gfx" & "/" & forecast.dayIcon & ".png")
                                             currentText = forecast.dayShortText
                                             sTemp = "  "
                                         End If
@@ -1170,7 +1317,7 @@ Public Class Widget
                         If imgPanelBackground Is Nothing Then
                             ' Loaded on first use and kept for later panels. DisposeWidget
                             ' releases it.
-                            imgPanelBackground = New Bitmap(DirSkin & "\" & "panelBackground.png")
+                            imgPanelBackground = New Bitmap(DirSkin & "/" & "panelBackground.png")
                         End If
 
                         widgetMgr.showImageAt(imgPanelBackground, panelStartX, panelStartY, panelWidth, panelHeight)
@@ -1209,9 +1356,9 @@ Public Class Widget
                                     forecast = zalsaTraInfo.forecast(i)
 
                                     If Not forecast Is Nothing Then
-                                        imgArea = New Bitmap(zalsaTraDir & "\" & "gfx" & "\" & forecast.dayIcon & ".png")
+                                        imgArea = New Bitmap(zalsaTraDir & "/" & "gfx" & "/" & forecast.dayIcon & ".png")
                                         yLastPart = widgetMgr.showImageAt(imgArea, panelStartX + MARGIN, panelY)
-                                        textY = widgetMgr.showTextAt(Left(forecast.forecastDay, 3), fntPanel, panelStartX + 5, panelY, widgetMgr.getTextWidth(zalsaTraInfo.getDate, fntPanel), 1, True)
+                                        textY = widgetMgr.showTextAt(Left(forecast.forecastDay, 3), fntPanel, panelStartX + 5, panelY, widgetMgr.getTextWidth(Left(forecast.forecastDay, 3), fntPanel), 1, True)
                                         Dim sTemp As String = _
                                             forecast.dayHigh & "/" & forecast.dayLow & " °" & zalsaTraInfo.unitTemp & " (feel " & forecast.dayRealFeelHigh & "/" & forecast.dayRealFeelLow & " °" & zalsaTraInfo.unitTemp & ")"
                                         textY = widgetMgr.showTextAt(sTemp, fntPanel, panelStartX + 20 + imgArea.Width, panelY + MARGIN, widgetMgr.getTextWidth(sTemp, fntPanel), 1, True)
@@ -1244,7 +1391,7 @@ Public Class Widget
                                 panelY = widgetMgr.showImageAt(imgArea, panelStartX + MARGIN, panelStartY + 5)
                                 textY = widgetMgr.showTextAt(weather.currentUpdateTime, fntPanel, panelStartX + 20 + imgArea.Width, panelStartY + 5, widgetMgr.getTextWidth(weather.currentUpdateTime, fntPanel), 1, True)
                                 textY = widgetMgr.showTextAt(weather.currentTemp, fntPanel, panelStartX + 20 + imgArea.Width, textY, widgetMgr.getTextWidth(weather.currentTemp, fntPanel), 1, True)
-                                widgetMgr.showTextAt(weather.currentDescription, fntPanel, panelStartX + 20 + imgArea.Width, textY, panelWidth - panelStartX + 20 + imgArea.Width - 5, 2, True)
+                                widgetMgr.showTextAt(weather.currentDescription, fntPanel, panelStartX + 20 + imgArea.Width, textY, panelWidth - (panelStartX + 20 + imgArea.Width - 5), 2, True)
 
                                 If textY > panelY Then
                                     panelY = textY
@@ -1359,7 +1506,7 @@ Public Class Widget
                                         textY = widgetMgr.showTextAt(tempShortMax, fntPanel, panelStartX + MARGIN + imgArea.Width, panelStartY + 5, widgetMgr.getTextWidth(tempShortMax, fntPanel), 1, True)
                                         textY = widgetMgr.showTextAt(tempShortMin, fntPanel, panelStartX + MARGIN + imgArea.Width, textY, widgetMgr.getTextWidth(tempShortMin, fntPanel), 1, True)
 
-                                        panelY = widgetMgr.showTextAt(item.getDescription, fntPanel, panelStartX + MARGIN + imgArea.Width, textY, panelWidth - panelStartX + MARGIN + imgArea.Width - MARGIN, 2, False)
+                                        panelY = widgetMgr.showTextAt(item.getDescription, fntPanel, panelStartX + MARGIN + imgArea.Width, textY, panelWidth - (panelStartX + MARGIN + imgArea.Width - MARGIN), 2, False)
 
                                         If textY > panelY Then
                                             panelY = textY
@@ -1417,6 +1564,13 @@ Public Class Widget
                     log.log(4, "Exception diplaying weather: " & ex.Message)
                 End Try
 
+                ' In text mode the panel was a message box, closed by now, so the clock view and
+                ' its polling come back.
+                If Not usePanel Then
+                    showPanel = PANEL_NONE
+                    previousPanel = PANEL_NONE
+                End If
+
                 ' The close icon sits MARGIN in from the panel's top-right corner, and clicking it
                 ' sets PANEL_NONE. The image is loaded on first use and kept.
                 If usePanel Then
@@ -1424,7 +1578,7 @@ Public Class Widget
 
                     Try
                         If imgPanelClose Is Nothing Then
-                            imgPanelClose = New Bitmap(DirSkin & "\" & "panelClose.png")
+                            imgPanelClose = New Bitmap(DirSkin & "/" & "panelClose.png")
                         End If
 
                         startX -= imgPanelClose.Width
@@ -1553,102 +1707,102 @@ Public Class Widget
         End If
 
         Try
-            If icon.IndexOf("\") < 0 Then
+            If icon.IndexOf("/") < 0 Then
                 If icon = "alarm" Then
-                    imgAlarmOn = New Bitmap(DirSkin & "\" & "alarmOn.png")
+                    imgAlarmOn = New Bitmap(DirSkin & "/" & "alarmOn.png")
                     images.Add(imgAlarmOn)
 
-                    imgAlarmOff = New Bitmap(DirSkin & "\" & "alarmOff.png")
+                    imgAlarmOff = New Bitmap(DirSkin & "/" & "alarmOff.png")
                     images.Add(imgAlarmOff)
 
                     showAlarm = True
                 ElseIf icon = "wifi" Then
-                    imgWifiNotConnected = New Bitmap(DirSkin & "\" & "wifiNotConnected.png")
+                    imgWifiNotConnected = New Bitmap(DirSkin & "/" & "wifiNotConnected.png")
                     images.Add(imgWifiNotConnected)
 
-                    imgWifiConnected = New Bitmap(DirSkin & "\" & "wifiConnected.png")
+                    imgWifiConnected = New Bitmap(DirSkin & "/" & "wifiConnected.png")
                     images.Add(imgWifiConnected)
 
-                    imgWifiOff = New Bitmap(DirSkin & "\" & "wifiOff.png")
+                    imgWifiOff = New Bitmap(DirSkin & "/" & "wifiOff.png")
                     images.Add(imgWifiOff)
 
                     showWifi = True
                 ElseIf icon = "bluetooth" Then
-                    imgBluetoothOn = New Bitmap(DirSkin & "\" & "bluetoothOn.png")
+                    imgBluetoothOn = New Bitmap(DirSkin & "/" & "bluetoothOn.png")
                     images.Add(imgBluetoothOn)
 
-                    imgBluetoothOff = New Bitmap(DirSkin & "\" & "bluetoothOff.png")
+                    imgBluetoothOff = New Bitmap(DirSkin & "/" & "bluetoothOff.png")
                     images.Add(imgBluetoothOff)
 
                     showBluetooth = True
                 ElseIf icon = "battery" Then
-                    imgBattery = New Bitmap(DirSkin & "\" & "battery.png")
+                    imgBattery = New Bitmap(DirSkin & "/" & "battery.png")
                     images.Add(imgBattery)
 
-                    imgBatteryCharged = New Bitmap(DirSkin & "\" & "batteryCharged.png")
+                    imgBatteryCharged = New Bitmap(DirSkin & "/" & "batteryCharged.png")
                     images.Add(imgBatteryCharged)
 
-                    imgBatteryMedium = New Bitmap(DirSkin & "\" & "batteryMedium.png")
+                    imgBatteryMedium = New Bitmap(DirSkin & "/" & "batteryMedium.png")
                     images.Add(imgBatteryMedium)
 
-                    imgBatteryLow = New Bitmap(DirSkin & "\" & "batteryLow.png")
+                    imgBatteryLow = New Bitmap(DirSkin & "/" & "batteryLow.png")
                     images.Add(imgBatteryLow)
 
                     showBattery = True
                 ElseIf icon = "batterysmall" Then
-                    imgBatterySmall = New Bitmap(DirSkin & "\" & "batterySmall.png")
+                    imgBatterySmall = New Bitmap(DirSkin & "/" & "batterySmall.png")
                     images.Add(imgBatterySmall)
 
-                    imgBatteryCharged = New Bitmap(DirSkin & "\" & "batteryCharged.png")
+                    imgBatteryCharged = New Bitmap(DirSkin & "/" & "batteryCharged.png")
                     images.Add(imgBatteryCharged)
 
-                    imgBatteryMedium = New Bitmap(DirSkin & "\" & "batteryMedium.png")
+                    imgBatteryMedium = New Bitmap(DirSkin & "/" & "batteryMedium.png")
                     images.Add(imgBatteryMedium)
 
-                    imgBatteryLow = New Bitmap(DirSkin & "\" & "batteryLow.png")
+                    imgBatteryLow = New Bitmap(DirSkin & "/" & "batteryLow.png")
                     images.Add(imgBatteryLow)
 
                     showBatterySmall = True
                 ElseIf icon = "profile" Then
-                    imgProfileMute = New Bitmap(DirSkin & "\" & "profileMute.png")
+                    imgProfileMute = New Bitmap(DirSkin & "/" & "profileMute.png")
                     images.Add(imgProfileMute)
 
-                    imgProfileRing = New Bitmap(DirSkin & "\" & "profileRing.png")
+                    imgProfileRing = New Bitmap(DirSkin & "/" & "profileRing.png")
                     images.Add(imgProfileRing)
 
-                    imgProfileVibrate = New Bitmap(DirSkin & "\" & "profileVibrate.png")
+                    imgProfileVibrate = New Bitmap(DirSkin & "/" & "profileVibrate.png")
                     images.Add(imgProfileVibrate)
 
                     showProfile = True
                 ElseIf icon = "sms" Then
-                    imgSms = New Bitmap(DirSkin & "\" & "sms.png")
+                    imgSms = New Bitmap(DirSkin & "/" & "sms.png")
                     images.Add(imgSms)
 
-                    imgSmsNone = New Bitmap(DirSkin & "\" & "smsNone.png")
+                    imgSmsNone = New Bitmap(DirSkin & "/" & "smsNone.png")
                     images.Add(imgSmsNone)
 
                     showSms = True
                 ElseIf icon = "mail" Then
-                    imgMail = New Bitmap(DirSkin & "\" & "mail.png")
+                    imgMail = New Bitmap(DirSkin & "/" & "mail.png")
                     images.Add(imgMail)
 
-                    imgNoMail = New Bitmap(DirSkin & "\" & "mailNone.png")
+                    imgNoMail = New Bitmap(DirSkin & "/" & "mailNone.png")
                     images.Add(imgNoMail)
 
                     showMail = True
                 ElseIf icon = "voicemail" Then
-                    imgVoiceMail = New Bitmap(DirSkin & "\" & "voiceMail.png")
+                    imgVoiceMail = New Bitmap(DirSkin & "/" & "voiceMail.png")
                     images.Add(imgVoiceMail)
 
-                    imgVoiceMailUnread = New Bitmap(DirSkin & "\" & "voiceMailUnread.png")
+                    imgVoiceMailUnread = New Bitmap(DirSkin & "/" & "voiceMailUnread.png")
                     images.Add(imgVoiceMailUnread)
 
                     showVoiceMail = True
                 ElseIf icon = "missedcalls" Then
-                    imgPhoneMissedCalls = New Bitmap(DirSkin & "\" & "phoneMissedCalls.png")
+                    imgPhoneMissedCalls = New Bitmap(DirSkin & "/" & "phoneMissedCalls.png")
                     images.Add(imgPhoneMissedCalls)
 
-                    imgPhone = New Bitmap(DirSkin & "\" & "phone.png")
+                    imgPhone = New Bitmap(DirSkin & "/" & "phone.png")
                     images.Add(imgPhone)
 
                     showMissedCalls = True
@@ -1686,7 +1840,7 @@ Public Class Widget
         Dim strUpdate As String = caption
         ' Loaded from the skin on every call and disposed before returning. This local hides the
         ' field of the same name, which is left untouched.
-        Dim imgButton As New Bitmap(DirSkin & "\" & "button.png")
+        Dim imgButton As New Bitmap(DirSkin & "/" & "button.png")
 
         strWidth = widgetMgr.getTextWidth(strUpdate, fntPanel)
         strHeight = widgetMgr.getTextHeight(strUpdate, fntPanel)
@@ -1927,7 +2081,7 @@ Public Class Widget
                                         Dim arTime As String()
                                         arTime = oneTime.Split(".")
 
-                                        If arTime.Length >= 5 Then
+                                        If arTime.Length >= 6 Then
                                             nextAlarmDate = New DateTime(arTime(0), arTime(1), arTime(2), arTime(3), arTime(4), arTime(5))
                                             alarmSet = True
                                         End If
@@ -2088,7 +2242,7 @@ Public Class Widget
                     End If
 
                     Return offsetX
-                ElseIf currentProfile = clsNotification.SoundType.vibrate Then
+                ElseIf currentProfile = clsNotification.SoundType.Vibrate Then
                     If pos = BOTTOM_ICON Then
                         If startY + imgProfileVibrate.Width > imgBackground.Width Then
                             Return startY
@@ -2590,7 +2744,7 @@ Public Class Widget
                                 Dim arTime As String()
                                 arTime = oneTime.Split(".")
 
-                                If arTime.Length >= 5 Then
+                                If arTime.Length >= 6 Then
                                     ActiveAlarmValue = New DateTime(arTime(0), arTime(1), arTime(2), arTime(3), arTime(4), arTime(5))
                                     alarmSet = True
                                 End If
@@ -2620,11 +2774,10 @@ Public Class Widget
             result = LCase(ActiveAlarmValue.ToShortTimeString)
             If result.IndexOf("m") > 0 Then
                 Dim arTime() As String = result.Split(" ")
-                result = arTime(0)
                 If result.IndexOf("p") > 0 Then
-                    result = result & "p"
+                    result = arTime(0) & "p"
                 Else
-                    result = result & "a"
+                    result = arTime(0) & "a"
                 End If
             End If
 
@@ -2824,11 +2977,11 @@ Public Class Widget
                 ' follows on the forced redraw.
                 Dim sound As clsNotification.SoundType = profile.GetSound.SstType
 
-                If sound = clsNotification.SoundType.Mute Then
+                If sound = clsNotification.SoundType.None Then
                     profile.SetRingerOn()
-                ElseIf sound = clsNotification.SoundType.Ring Then
+                ElseIf sound = clsNotification.SoundType.On Then
                     profile.SetRingerVibrate()
-                ElseIf sound = clsNotification.SoundType.vibrate Then
+                ElseIf sound = clsNotification.SoundType.Vibrate Then
                     profile.SetRingerOff()
                 End If
                 forceRefresh = True

@@ -3,4 +3,4 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build Widgets.slnx -nologo -v quiet
-LANG=C xvfb-run -a -s "-screen 0 480x640x24" mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/WidgetTests.dll -noshadow
+LANG=C timeout 1200 xvfb-run -a -s "-screen 0 480x640x24" mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/WidgetTests.dll -noshadow

@@ -26,6 +26,19 @@ Public Module Host
         Return widget
     End Function
 
+    ''' <summary>Loads a widget whose first draw starts loading its data on a thread, and draws until the data is in.</summary>
+    Public Function LoadAndWait(ByVal name As String, ByVal unlocked As Boolean, ByVal field As String) As Object
+        DeviceState()
+        Dim widget As Object = Load(name, unlocked)
+        Dim until As Date = Now.AddSeconds(10)
+        Do
+            Draw(widget)
+            Threading.Thread.Sleep(50)
+        Loop Until GetField(widget, field) IsNot Nothing Or Now > until
+        Draw(widget)
+        Return widget
+    End Function
+
     Public Function Position(ByVal widget As Object) As Rectangle
         Return New Rectangle(0, 0, widget.GetDimension("width"), widget.GetDimension("height"))
     End Function

@@ -3,17 +3,8 @@ Imports System.Reflection
 Public Class Part003Tests
     Private Shared ReadOnly Tomorrow As Date = Today.AddDays(1)
 
-    ' The first draw starts loading on a thread of its own; a later draw takes the loaded days in.
     Private Shared Function LoadAgenda(ByVal unlocked As Boolean) As Object
-        Host.DeviceState()
-        Dim agenda As Object = Host.Load("WMDAgenda", unlocked)
-        Dim until As Date = Now.AddSeconds(10)
-        Do
-            Host.Draw(agenda)
-            Threading.Thread.Sleep(50)
-        Loop Until Host.GetField(agenda, "appList") IsNot Nothing Or Now > until
-        Host.Draw(agenda)
-        Return agenda
+        Return Host.LoadAndWait("WMDAgenda", unlocked, "appList")
     End Function
 
     Private Shared Function Store(ParamArray lines() As String) As String

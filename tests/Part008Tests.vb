@@ -1,15 +1,6 @@
 Public Class Part008Tests
-    ' The first draw starts loading on a thread of its own; later draws take the loaded days in.
     Private Shared Function LoadAgenda(ByVal unlocked As Boolean) As Object
-        Host.DeviceState()
-        Dim agenda As Object = Host.Load("TelvaLin", unlocked)
-        Dim until As Date = Now.AddSeconds(10)
-        Do
-            Host.Draw(agenda)
-            Threading.Thread.Sleep(50)
-        Loop Until Host.GetField(agenda, "appList") IsNot Nothing Or Now > until
-        Host.Draw(agenda)
-        Return agenda
+        Return Host.LoadAndWait("TelvaLin", unlocked, "appList")
     End Function
 
     Private Shared Function Subjects(ByVal agenda As Object, ByVal day As Integer) As String

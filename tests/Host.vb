@@ -125,3 +125,40 @@ Public Module Stores
         End Try
     End Sub
 End Module
+
+''' <summary>
+''' GorapsWeather's data as its update script leaves it: registry values under
+''' HKLM\Software\Goraps\GorapsWeather and a GORAPSWeather folder of icons beside the widget folders.
+''' The update time is 12:10 pm, and the description has no "feels".
+''' </summary>
+Public Class GorapsData
+    Implements IDisposable
+    Private Const Key As String = "Software\Goraps\GorapsWeather"
+    Private ReadOnly folder As String = Path.Combine(Host.Widgets, "GORAPSWeather")
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(folder, "gfx"))
+        Using icon As New Bitmap(40, 40)
+            icon.Save(Path.Combine(folder, "gfx", "cloudy.png"), Imaging.ImageFormat.Png)
+        End Using
+        Using weather As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Key)
+            SetValues(weather.CreateSubKey("Page1"), "Time", "London, UK 12:10 pm")
+            SetValues(weather.CreateSubKey("Page2"), "Desc", "Cloudy", "CurrentTemp2", "7", "TodayTemps", "9/3", "CurrentIcon", "cloudy", "Winds", "W 10", "Other", "Humidity 80%, UV 1")
+            For i As Integer = 3 To 7
+                SetValues(weather.CreateSubKey("Page" & i), "Temps", "9/3", "ForecastIcon", "cloudy", "Winds", "W 10", "Desc", "Cloudy", "Other", "Humidity 80%, UV 1",
+                          "Day", Today.AddDays(i - 3).ToString("dddd, M/d/yyyy", Globalization.CultureInfo.InvariantCulture))
+            Next
+        End Using
+    End Sub
+
+    Private Shared Sub SetValues(ByVal key As Microsoft.Win32.RegistryKey, ParamArray namesAndValues() As String)
+        For i As Integer = 0 To namesAndValues.Length - 1 Step 2
+            key.SetValue(namesAndValues(i), namesAndValues(i + 1))
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("Software\Goraps", False)
+        Directory.Delete(folder, True)
+    End Sub
+End Class

@@ -128,4 +128,21 @@ Public Class Part003Tests
             IO.File.Delete(saved)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub GorapsWeatherShowsUnderTheDaysAndOpensItsPanel()
+        Using New GorapsData()
+            Store()
+            Stores.WithSettings("WMDAgenda", {"showWeather=yes", "useZalsaTra=no", "maxDays=3"},
+                Sub()
+                    Dim agenda As Object = LoadAgenda(True)
+                    DrawUntil(agenda, "WEATHER_DETAILS")
+                    Dim weather As Object = Host.GetField(agenda, "weather")
+                    Assert.Equal(Today.AddHours(12).AddMinutes(10), weather.getUpdateTime())
+                    Assert.Equal("Cloudy 7", Host.GetField(weather, "_shortString1"))
+                    Host.TapId(agenda, "WEATHER_DETAILS" & Today.Day)
+                    Assert.Equal(1, Host.GetField(agenda, "currentPanel"))
+                End Sub)
+        End Using
+    End Sub
 End Class

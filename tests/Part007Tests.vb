@@ -105,4 +105,23 @@ Public Class Part007Tests
             IO.File.Delete(saved)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub GorapsWeatherShowsUnderTheClockAndItsPanelsOpen()
+        Using New GorapsData()
+            Host.DeviceState()
+            Dim clock As Object = Host.Load("WMDClockPlus", unlocked:=True, settings:=Settings())
+            Host.Draw(clock)
+            Assert.Equal(Today.AddHours(12).AddMinutes(10), Host.GetField(clock, "weather").getUpdateTime())
+            Host.TapId(clock, "WEATHER_TODAY1")
+            Host.Draw(clock)
+            Assert.Equal(3, Host.GetField(clock, "previousPanel"))
+            Host.TapId(clock, "WEATHER_FORECAST")
+            Host.Draw(clock)
+            Assert.Equal(2, Host.GetField(clock, "previousPanel"))
+            Host.TapId(clock, "PANEL_BACK")
+            Host.Draw(clock)
+            Assert.Equal(0, Host.GetField(clock, "showPanel"))
+        End Using
+    End Sub
 End Class

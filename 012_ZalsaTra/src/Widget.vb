@@ -257,15 +257,11 @@ Public Class Widget
             xPressure = xSun + (WidthWidget - imgUpdate.Width - xSun) / 2
             xHumidity = xSun
             Dim yRow As Integer = y + imgSun.Height + MARGIN
-            widgetMgr.showImageAt(imgWind, xWind, yRow, "", Nothing)
-            widgetMgr.showTextAt(w.currentWindSpeed & " " & w.unitSpeed, fntTodayInfo, xWind + imgWind.Width + MARGIN, yRow, WidthWidget, 1, True)
-            widgetMgr.showImageAt(imgPressure, xPressure, yRow, "", Nothing)
-            widgetMgr.showTextAt(w.currentPressure, fntTodayInfo, xPressure + imgPressure.Width + MARGIN, yRow, WidthWidget, 1, True)
+            showIconAndText(imgWind, xWind, yRow, w.currentWindSpeed & " " & w.unitSpeed)
+            showIconAndText(imgPressure, xPressure, yRow, w.currentPressure)
             yRow += imgWind.Height + MARGIN
-            widgetMgr.showImageAt(imgHumidity, xHumidity, yRow, "", Nothing)
-            widgetMgr.showTextAt(w.currentHumidity & "%", fntTodayInfo, xHumidity + imgHumidity.Width + MARGIN, yRow, WidthWidget, 1, True)
-            widgetMgr.showImageAt(imgVisibility, xPressure, yRow, "", Nothing)
-            widgetMgr.showTextAt(w.currentVisibility, fntTodayInfo, xPressure + imgVisibility.Width + MARGIN, yRow, WidthWidget, 1, True)
+            showIconAndText(imgHumidity, xHumidity, yRow, w.currentHumidity & "%")
+            showIconAndText(imgVisibility, xPressure, yRow, w.currentVisibility)
 
             ' Today and the next forecast days, in columns along the bottom.
             Dim columnWidth As Integer = (WidthWidget - imgUpdate.Width - MARGIN * 2) / 5
@@ -291,6 +287,14 @@ Public Class Widget
         yButton = widgetMgr.showImageAt(imgUpdateAll, xButton, yButton, "ALL_UPDATE", Nothing) + MARGIN
         yButton = widgetMgr.showImageAt(imgBrowser, xButton, yButton, "BROWSE", Nothing) + MARGIN
         widgetMgr.showImageAt(imgAirQuality, xButton, yButton, "AIR_INFO", Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' An icon with its line of text to its right.
+    ''' </summary>
+    Private Sub showIconAndText(ByVal icon As Bitmap, ByVal x As Integer, ByVal y As Integer, ByVal text As String)
+        widgetMgr.showImageAt(icon, x, y, "", Nothing)
+        widgetMgr.showTextAt(text, fntTodayInfo, x + icon.Width + MARGIN, y, WidthWidget, 1, True)
     End Sub
 
     ''' <summary>
@@ -327,8 +331,7 @@ Public Class Widget
             widgetMgr.showImageAt(imgUvIndexPointer, x + imgUvIndex.Width * Math.Min(Val(currentUvIndex), 11) / 11 - imgUvIndexPointer.Width / 2, y, "", Nothing)
             widgetMgr.showTextAt("UV index " & currentUvIndex, fntTodayInfo, x + imgUvIndex.Width + MARGIN, MARGIN, WidthWidget, 1, True)
             y += imgUvIndexPointer.Height + MARGIN
-            widgetMgr.showImageAt(imgAirQuality, x, y, "", Nothing)
-            widgetMgr.showTextAt("Air quality: " & airQuality, fntTodayInfo, x + imgAirQuality.Width + MARGIN, y, WidthWidget, 1, True)
+            showIconAndText(imgAirQuality, x, y, "Air quality: " & airQuality)
             y += imgAirQuality.Height + MARGIN
             Dim yPollen As Integer = widgetMgr.showImageAt(imgPollen, x, y, "", Nothing)
             Dim level As Integer = Array.IndexOf({"low", "moderate", "high"}, LCase(treePollen)) + 1

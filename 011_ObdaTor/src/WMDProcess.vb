@@ -19,12 +19,16 @@ Namespace Global
             Public Shared Function GetProcesses() As WMDProcess()
                 Dim list As New List(Of WMDProcess)
                 For Each p As Process In Process.GetProcesses().OrderBy(Function(x) x.Id)
-                    Dim entry As New WMDProcess With {.ProcessId = p.Id, .ProcessName = p.ProcessName, .Exe = p.ProcessName}
+                    ' A process that ends while the list is read is left out.
                     Try
-                        entry.Exe = p.MainModule.FileName
+                        Dim entry As New WMDProcess With {.ProcessId = p.Id, .ProcessName = p.ProcessName, .Exe = p.ProcessName}
+                        Try
+                            entry.Exe = p.MainModule.FileName
+                        Catch ex As Exception
+                        End Try
+                        list.Add(entry)
                     Catch ex As Exception
                     End Try
-                    list.Add(entry)
                 Next
                 Return list.ToArray()
             End Function

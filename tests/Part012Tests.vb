@@ -124,6 +124,17 @@ Public Class Part012Tests
     End Sub
 
     <Fact>
+    Public Sub AnAirTapForACityWithNoWeatherLeavesTheArrowsAndButtons()
+        Stores.WithSettings("ZalsaTra", Settings(WeatherService.Address),
+            Sub()
+                Dim zalsa As Object = Host.Load("ZalsaTra")
+                Press(zalsa, 3)
+                Host.Draw(zalsa)
+                Assert.Equal({"PREV_CITY", "NEXT_CITY", "UPDATE", "ALL_UPDATE", "BROWSE", "AIR_INFO"}, Host.Areas(zalsa).Select(Function(a) a.Item1))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub WithTheServiceDownTheSavedWeatherStays()
         IO.File.Copy(Path.Combine(service.Folder, "eur/uk/london.txt"), Path.Combine(Folder, "london.txt"))
         Stores.WithSettings("ZalsaTra", Settings("http://127.0.0.1:9"),

@@ -186,8 +186,8 @@ Public Class Widget
                 widgetMgr.drawBackground(IA, AddressOf handleClick, Position)
 
                 ' A panel opened by a tap is drawn once and stays until the next full redraw
-                ' (CLOSE_PANEL, another city, new weather).
-                If showPanel And Not forceRefresh Then
+                ' (CLOSE_PANEL, another city, new weather). A city with no weather has no panel.
+                If showPanel And Not forceRefresh And weather(currentWeatherIndex) IsNot Nothing Then
                     showPanel = False
                     drawPanel()
                 Else

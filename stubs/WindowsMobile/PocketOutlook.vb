@@ -1,6 +1,7 @@
 ' Stand-in for the phone's Microsoft.WindowsMobile.PocketOutlook: one store of appointments and tasks per
 ' process, loaded from the text file named by the environment variable PIM_STORE (loaded again when it
-' names another file) and written back to it when an item is added, updated or deleted. One item a line,
+' names another file or the file has changed since) and written back to it when an item is added, updated
+' or deleted. One item a line,
 ' fields split by "|", times as yyyy-MM-dd HH:mm, recurrence none, daily or weekly:
 '   appointment|start|end|subject|all day yes/no|recurrence
 '   task|start|due|subject|complete yes/no|recurrence
@@ -168,12 +169,14 @@ Namespace PocketOutlook
     Friend Module Store
         Private Const TIME_FORMAT As String = "yyyy-MM-dd HH:mm"
         Private loadedFrom As String
+        Private loadedTime As Date
         Private ReadOnly all As New List(Of PimItem)
 
         Friend Function items() As List(Of PimItem)
             Dim file As String = Environment.GetEnvironmentVariable("PIM_STORE")
-            If file <> loadedFrom Then
+            If file <> loadedFrom OrElse (file <> "" AndAlso IO.File.GetLastWriteTimeUtc(file) <> loadedTime) Then
                 loadedFrom = file
+                If file <> "" Then loadedTime = IO.File.GetLastWriteTimeUtc(file)
                 all.Clear()
                 If IO.File.Exists(file) Then
                     For Each line As String In IO.File.ReadAllLines(file)
@@ -195,11 +198,12 @@ Namespace PocketOutlook
 
         Friend Sub save()
             If loadedFrom = "" Then Return
-            IO.File.WriteAllLines(loadedFrom, items().Select(Function(item) String.Join("|", item.fields().Select(Function(v)
+            IO.File.WriteAllLines(loadedFrom, all.Select(Function(item) String.Join("|", item.fields().Select(Function(v)
                                                                                                                        If TypeOf v Is Date Then Return CDate(v).ToString(TIME_FORMAT, CultureInfo.InvariantCulture)
                                                                                                                        If TypeOf v Is Boolean Then Return If(CBool(v), "yes", "no")
                                                                                                                        Return CStr(v)
                                                                                                                    End Function))))
+            loadedTime = IO.File.GetLastWriteTimeUtc(loadedFrom)
         End Sub
     End Module
 

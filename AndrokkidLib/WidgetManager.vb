@@ -78,14 +78,15 @@ Namespace wmdsoft.androkkid.widget
         End Function
 
         ''' <summary>
-        ''' Draws text at x, y within width, wrapped at words to at most maxLines lines, or
-        ''' with noWrap only broken at its own line ends. Returns the y below it, or -1 (drawing nothing)
-        ''' where it does not fit above the bottom of the widget.
+        ''' Draws text at x, y within width, wrapped at words (a word wider than width stands whole on
+        ''' a line of its own) to at most maxLines lines; the callers' flag changes nothing here.
+        ''' Returns the y below it, or -1 (drawing nothing) where it does not fit above the bottom of
+        ''' the widget.
         ''' </summary>
         Public Function showTextAt(ByVal text As String, ByVal font As WidgetFont, ByVal x As Integer, ByVal y As Integer, ByVal width As Integer, _
-                                   Optional ByVal maxLines As Integer = 1, Optional ByVal noWrap As Boolean = False, _
+                                   Optional ByVal maxLines As Integer = 1, Optional ByVal flag As Boolean = False, _
                                    Optional ByVal id As String = "", Optional ByVal info As Object = Nothing) As Integer
-            Dim lines As List(Of String) = wrap(text, font, width, noWrap)
+            Dim lines As List(Of String) = wrap(text, font, width)
             If lines.Count > maxLines Then lines.RemoveRange(maxLines, lines.Count - maxLines)
             Dim lineHeight As Integer = Math.Ceiling(font.font.GetHeight(gx))
             Dim bottom As Integer = y + lineHeight * lines.Count
@@ -108,13 +109,9 @@ Namespace wmdsoft.androkkid.widget
             Return bottom
         End Function
 
-        Private Function wrap(ByVal text As String, ByVal font As WidgetFont, ByVal width As Integer, ByVal noWrap As Boolean) As List(Of String)
+        Private Function wrap(ByVal text As String, ByVal font As WidgetFont, ByVal width As Integer) As List(Of String)
             Dim lines As New List(Of String)
             For Each part As String In Split(Replace(text & "", vbCrLf, vbLf), vbLf)
-                If noWrap Then
-                    lines.Add(part)
-                    Continue For
-                End If
                 Dim line As String = ""
                 For Each word As String In Split(part, " ")
                     If line <> "" AndAlso getTextWidth(line & " " & word, font) > width Then

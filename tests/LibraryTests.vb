@@ -8,6 +8,7 @@ Public Class LibraryTests
         Dim manager As New WidgetManager(New Bitmap(200, 60), False)
         Dim lineHeight As Integer = manager.showTextAt("a", font, 0, 0, 200) - 0
         Assert.Equal(10 + 2 * lineHeight, manager.showTextAt("one two three four five six seven eight", font, 0, 10, 80, 2))
+        Assert.Equal(10 + 2 * lineHeight, manager.showTextAt("one two three four five six seven eight", font, 0, 10, 80, 2, True))
         Assert.Equal(10 + 3 * lineHeight, manager.showTextAt("one" & vbCrLf & "two" & vbCrLf & "three", font, 0, 10, 80, 5, True))
         Assert.Equal(-1, manager.showTextAt("no room", font, 0, 60 - lineHeight + 1, 200))
         Assert.Equal(60, manager.showTextAt("just fits", font, 0, 60 - lineHeight, 200))

@@ -30,14 +30,19 @@ Public Module Host
     Public Function LoadAndWait(ByVal name As String, ByVal unlocked As Boolean, ByVal field As String) As Object
         DeviceState()
         Dim widget As Object = Load(name, unlocked)
+        DrawUntil(widget, Function() GetField(widget, field) IsNot Nothing)
+        Return widget
+    End Function
+
+    ''' <summary>Draws the widget until done holds or ten seconds have passed, then once more.</summary>
+    Public Sub DrawUntil(ByVal widget As Object, ByVal done As Func(Of Boolean))
         Dim until As Date = Now.AddSeconds(10)
         Do
             Draw(widget)
             Threading.Thread.Sleep(50)
-        Loop Until GetField(widget, field) IsNot Nothing Or Now > until
+        Loop Until done() Or Now > until
         Draw(widget)
-        Return widget
-    End Function
+    End Sub
 
     Public Function Position(ByVal widget As Object) As Rectangle
         Return New Rectangle(0, 0, widget.GetDimension("width"), widget.GetDimension("height"))

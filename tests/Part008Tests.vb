@@ -30,11 +30,7 @@ Public Class Part008Tests
         Dim agenda As Object = LoadAgenda(True)
         IO.File.AppendAllLines(store, {"appointment|" & Stores.At(Now.AddMinutes(-30)) & "|" & Stores.At(Now.AddMinutes(40)) & "|Added|no|none"})
         Host.TapId(agenda, "UPDATE")
-        Dim until As Date = Now.AddSeconds(10)
-        Do Until Subjects(agenda, 0) = "Running,Added" Or Now > until
-            Host.Draw(agenda)
-            Threading.Thread.Sleep(50)
-        Loop
+        Host.DrawUntil(agenda, Function() Subjects(agenda, 0) = "Running,Added")
         Assert.Equal("Running,Added", Subjects(agenda, 0))
     End Sub
 

@@ -29,11 +29,13 @@ Public Class Part005Tests
         Assert.Equal("0.33", Type("1:3="))
         Assert.Equal("12", Type("3x4="))
         Assert.Equal("0", Type("12C"))
+        Assert.Equal("20", Type("2+3x4="))
+        Assert.Equal("5", Type("2+3=4+1="))
     End Sub
 
     <Fact>
     Public Sub LongResultsOverflowAndBadEntriesGiveError()
         Assert.Equal("Overflow", Type("9999999x9999999="))
-        Assert.Equal("Error", Type("1.2.3+1="))
+        Assert.Equal("Error", Type("9999999x9999999=+1="))
     End Sub
 End Class

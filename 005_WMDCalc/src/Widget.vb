@@ -57,6 +57,10 @@ Public Class Widget
     Private inNumber2 As String
     Private oper As String
     Private outResult As String
+    ''' <summary>
+    ''' True while the display shows a result, which the next digit replaces.
+    ''' </summary>
+    Private newEntry As Boolean
     Private resultXPos As Integer
     Private resultYPos As Integer
     Private bmpApp As Bitmap
@@ -250,7 +254,9 @@ Public Class Widget
     Public Sub DisposeWidget()
 
         Try
-
+            For Each bmp As Bitmap In {BGApp, img0, img1, img2, img3, img4, img5, img6, img7, img8, img9, imgSep, imgC, imgAdd, imgSub, imgMul, imgDiv, imgEq, imgResult}
+                If bmp IsNot Nothing Then bmp.Dispose()
+            Next
 
         Catch e As Exception
             MsgBox(e.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "Error 4")
@@ -340,7 +346,7 @@ Public Class Widget
                 Return True
             End If
             If id = "." Then
-                addDigit(".")
+                If newEntry Or Not outResult.Contains(".") Then addDigit(".")
                 Return True
             End If
             ' Clear resets both operands, the operator and the display, then forces a redraw.
@@ -352,28 +358,29 @@ Public Class Widget
                 forceRefresh = True
                 Return True
             End If
-            ' An operator stores the shown value as the first operand and starts a new entry at
-            ' "0". No refresh is forced, so the strip keeps its old text until the next digit.
+            ' An operator stores the shown value as the first operand, or the result of the pending
+            ' operation with it, and starts a new entry at "0". No refresh is forced, so the strip
+            ' keeps its old text until the next digit.
             If id = "+" Then
-                inNumber1 = outResult
+                inNumber1 = If(oper = "", outResult, calc(inNumber1, outResult, oper))
                 outResult = "0"
                 oper = "+"
                 Return True
             End If
             If id = "-" Then
-                inNumber1 = outResult
+                inNumber1 = If(oper = "", outResult, calc(inNumber1, outResult, oper))
                 outResult = "0"
                 oper = "-"
                 Return True
             End If
             If id = "x" Then
-                inNumber1 = outResult
+                inNumber1 = If(oper = "", outResult, calc(inNumber1, outResult, oper))
                 outResult = "0"
                 oper = "x"
                 Return True
             End If
             If id = ":" Then
-                inNumber1 = outResult
+                inNumber1 = If(oper = "", outResult, calc(inNumber1, outResult, oper))
                 outResult = "0"
                 oper = ":"
                 Return True
@@ -381,12 +388,14 @@ Public Class Widget
             If id = "=" Then
                 inNumber2 = outResult
                 ' Calculates only when an operand, an operator and a second value are all present.
-                ' After a result the state is cleared, so pressing = again does nothing.
+                ' After a result the state is cleared, so pressing = again does nothing, and the next
+                ' digit starts a new entry.
                 If inNumber1 <> "" And inNumber2 <> "" And oper <> "" Then
                     outResult = calc(inNumber1, inNumber2, oper)
                     inNumber1 = ""
                     inNumber2 = ""
                     oper = ""
+                    newEntry = True
                     forceRefresh = True
                 End If
                 Return True
@@ -448,8 +457,12 @@ Public Class Widget
 
     Private Sub addDigit(ByVal digit As String)
 
-        ' Entry stops at MAX_DIGITS characters. A leading "0" is replaced by a digit but kept
-        ' before ".", which gives "0.".
+        ' A shown result is replaced by the new entry. Entry stops at MAX_DIGITS characters. A
+        ' leading "0" is replaced by a digit but kept before ".", which gives "0.".
+        If newEntry Then
+            outResult = "0"
+            newEntry = False
+        End If
         If outResult.Length < MAX_DIGITS Then
             If outResult = "0" And digit <> "." Then
                 outResult = ""

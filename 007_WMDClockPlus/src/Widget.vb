@@ -345,6 +345,7 @@ Public Class Widget
         Private Sub _update()
             Try
                 Dim LocalMachine As RegistryKey = Registry.LocalMachine
+                If Not _gorapsWeatherKey Is Nothing Then _gorapsWeatherKey.Close()
                 _gorapsWeatherKey = LocalMachine.OpenSubKey(_weatherRegKey, False)
 
                 If Not _gorapsWeatherKey Is Nothing Then
@@ -388,8 +389,10 @@ Public Class Widget
                         currentUpdateTime = "Updated at " & _updateTime.ToShortTimeString
 
                         If currentIcon <> "" Then
+                            If Not _image Is Nothing Then _image.Dispose()
                             _image = New Bitmap(getIconPath(currentIcon))
                         End If
+                        key.Close()
                     End If
 
                     ' The dictionary is rebuilt on each read, so days no longer present in the
@@ -421,6 +424,7 @@ Public Class Widget
                             ' which ends the update in the catch below with the dictionary only
                             ' partly filled.
                             _weatherInfo.Add(dWeatherDay, New GorapsWeatherItem(dWeatherDay, sIcon, sTemp, sDesc, sWind, sOther, getUpdateScript()))
+                            key.Close()
                         End If
                     Next
 
@@ -464,7 +468,7 @@ Public Class Widget
 
                 Dim localMachine As RegistryKey = Registry.LocalMachine
                 Dim key(3) As RegistryKey
-                key(1) = localMachine.OpenSubKey(_weatherRegKey, False)
+                key(1) = _gorapsWeatherKey
 
                 If Not key(1) Is Nothing Then
                     key(2) = key(1).OpenSubKey("Page1")
@@ -493,6 +497,7 @@ Public Class Widget
                         End If
 
                         'Get last day from page3 (last forecast)
+                        key(2).Close()
                         key(2) = key(1).OpenSubKey("Page3")
                         sTemp = key(2).GetValue("Day")
 
@@ -501,6 +506,7 @@ Public Class Widget
 
                         Dim arTemp2() As String = Split(sTemp, "/")
                         dResult = New DateTime(arTemp2.GetValue(2), arTemp2.GetValue(0), arTemp2.GetValue(1), iHour, iMin, 0)
+                        key(2).Close()
                     End If
                 End If
 
@@ -1175,6 +1181,7 @@ Public Class Widget
                                     Else
                                         widgetMgr.showImageAt(imgWeather, startX, startY)
                                     End If
+                                    imgWeather.Dispose()
                                 End If
                             End If
                         Else
@@ -1247,6 +1254,7 @@ Public Class Widget
                                 Else
                                     widgetMgr.showImageAt(imgTemp, startX, startY)
                                 End If
+                                If Not imgTemp Is weather.getImage Then imgTemp.Dispose()
                             End If
                         End If
                     End If
@@ -1363,6 +1371,7 @@ Public Class Widget
                                             forecast.dayHigh & "/" & forecast.dayLow & " °" & zalsaTraInfo.unitTemp & " (feel " & forecast.dayRealFeelHigh & "/" & forecast.dayRealFeelLow & " °" & zalsaTraInfo.unitTemp & ")"
                                         textY = widgetMgr.showTextAt(sTemp, fntPanel, panelStartX + 20 + imgArea.Width, panelY + MARGIN, widgetMgr.getTextWidth(sTemp, fntPanel), 1, True)
                                         textY = widgetMgr.showTextAt(forecast.dayShortText, fntPanel, panelStartX + 20 + imgArea.Width, textY, widgetMgr.getTextWidth(forecast.dayShortText, fntPanel), 1, True)
+                                        imgArea.Dispose()
 
                                         If textY > yLastPart Then
                                             yLastPart = textY
@@ -1466,6 +1475,7 @@ Public Class Widget
                                             Else
                                                 sTextDay = sTextDay & sTodayLine & ": " & sTempday & vbNewLine
                                             End If
+                                            imgArea.Dispose()
                                         End If
                                     Catch ex As Exception
                                         ' A failing day is reported and the loop continues with
@@ -1552,6 +1562,7 @@ Public Class Widget
                                     tempShortMax = ""
                                     tempShortMin = ""
                                 End Try
+                                If Not imgArea Is Nothing Then imgArea.Dispose()
 
                                 If Not weather.useCurrentInfo Then
                                     todayWeather = weatherInfoNotAvailable

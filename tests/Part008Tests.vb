@@ -19,6 +19,7 @@ Public Class Part008Tests
         Host.Draw(agenda)
         Assert.Equal(1, Host.GetField(agenda, "selectedAppointmentIndex"))
         Assert.StartsWith("Second", Assert.Single(Host.MessageBoxes(Sub() Host.Tap(agenda, 60, 36))))
+        Assert.Empty(Host.MessageBoxes(Sub() Host.TapId(agenda, "DATE")))
         Host.Tap(agenda, 12, 150 - 12)
         Host.Draw(agenda)
         Assert.Equal(0, Host.GetField(agenda, "selectedAppointmentIndex"))
@@ -32,6 +33,15 @@ Public Class Part008Tests
         Host.TapId(agenda, "UPDATE")
         Host.DrawUntil(agenda, Function() Subjects(agenda, 0) = "Running,Added")
         Assert.Equal("Running,Added", Subjects(agenda, 0))
+    End Sub
+
+    <Fact>
+    Public Sub ASkinMissingAnImageIsReportedOnceNotOnEachDraw()
+        Stores.WithSettings("TelvaLin", {"skin=missing"}, Sub()
+                                                              Dim agenda As Object = Nothing
+                                                              Assert.Single(Host.MessageBoxes(Sub() agenda = Host.Load("TelvaLin", True)))
+                                                              Assert.Empty(Host.MessageBoxes(Sub() Host.Draw(agenda)))
+                                                          End Sub)
     End Sub
 
     <Fact>

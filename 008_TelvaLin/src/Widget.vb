@@ -131,9 +131,8 @@ Public Class Widget
 
             Try
                 Dim verification As Version = New Version
-                ' Only this check sets hasError, which makes DrawWidget return at once. Other
-                ' failures in LoadWidget are shown in a message box and leave the later fields
-                ' unset.
+                ' This check sets hasError, which makes DrawWidget return at once, and so does
+                ' any other failure in LoadWidget, after its message box.
                 If Not verification.isSupported(1) Then
                     MsgBox("This widget requires the latest version of LORVIDOR-AndrokkidLib. Please visit http://widgetlib.example/download.", MsgBoxStyle.OkOnly, "LORVIDOR-NextApps")
                     hasError = True
@@ -259,7 +258,7 @@ Public Class Widget
             fntStyle = fntSettings.getSetting("fntAppointmentCount.Style", "Bold")
             fntShadowed = fntSettings.getSetting("fntAppointmentCount.Shadowed", "yes")
             fntOutlined = fntSettings.getSetting("fntAppointmentCount.Outlined", "no")
-            fntAppointmentCount = New WidgetFont(fntFamily, fntSize, fntStyle, fntColor, scaleHeight)
+            fntAppointmentCount = New WidgetFont(fntFamily, fntSize, fntStyle, fntColor, scaleHeight, fntOutlined, fntShadowed)
 
             fntFamily = fntSettings.getSetting("fntDay.Family", "Verdana")
             fntSize = fntSettings.getSetting("fntDay.Size", 9)
@@ -267,7 +266,7 @@ Public Class Widget
             fntStyle = fntSettings.getSetting("fntDay.Style", "Bold")
             fntShadowed = fntSettings.getSetting("fntDay.Shadowed", "no")
             fntOutlined = fntSettings.getSetting("fntDay.Outlined", "no")
-            fntDay = New WidgetFont(fntFamily, fntSize, fntStyle, fntColor, scaleHeight)
+            fntDay = New WidgetFont(fntFamily, fntSize, fntStyle, fntColor, scaleHeight, fntOutlined, fntShadowed)
 
             ' The selected-day font reads the fntDay family and size keys, but with a default size
             ' of 6. Colour and style are fixed to white bold. The Shadowed and Outlined values
@@ -317,6 +316,7 @@ Public Class Widget
 
 
         Catch ex As Exception
+            hasError = True
             myLog(1, "LoadWidget(): " & ex.Message & vbCrLf & ex.StackTrace)
             MsgBox(ex.Message, vbOKOnly + vbCritical, "Error 6")
         End Try
@@ -762,7 +762,7 @@ Public Class Widget
     End Sub
 
     ''' <summary>
-    ''' Each image is set to Nothing after disposal, so a second call does nothing.
+    ''' Each image, and the calendar session, is set to Nothing after disposal, so a second call does nothing.
     ''' </summary>
     Public Sub DisposeWidget()
 
@@ -800,6 +800,21 @@ Public Class Widget
             If Not imgWarning Is Nothing Then
                 imgWarning.Dispose()
                 imgWarning = Nothing
+            End If
+
+            If Not BGApp Is Nothing Then
+                BGApp.Dispose()
+                BGApp = Nothing
+            End If
+
+            If Not bmpApp Is Nothing Then
+                bmpApp.Dispose()
+                bmpApp = Nothing
+            End If
+
+            If Not outlook Is Nothing Then
+                outlook.Dispose()
+                outlook = Nothing
             End If
 
         Catch ex As Exception
@@ -858,11 +873,13 @@ Public Class Widget
     ''' draw start another load.
     ''' </summary>
     Public Sub updateData()
-        If isUpdating Then
-            Return
-        End If
+        SyncLock Me
+            If isUpdating Then
+                Return
+            End If
 
-        isUpdating = True
+            isUpdating = True
+        End SyncLock
         restartUpdate = False
         LastTime = Now
         If isLogging Then

@@ -16,5 +16,11 @@ Public Class Part009Tests
         Call New clsNotification().SetRingerVibrate()
         Host.Draw(tile)
         Assert.True(Host.Near(Host.Draw(tile).GetPixel(12, 12), Vibrate))
+
+        Host.DeviceState("RingerSoundType=0")
+        tile = Host.Load("WMDProfile")
+        Host.Draw(tile)
+        Assert.True(Host.Near(Host.Draw(tile).GetPixel(12, 12), Ring))
+        Assert.Contains("RingerSoundType=0", IO.File.ReadAllText(state))
     End Sub
 End Class

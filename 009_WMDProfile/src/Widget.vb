@@ -104,6 +104,11 @@ Public Class Widget
                 bmpApp = Nothing
             End If
 
+            If Not BGApp Is Nothing Then
+                BGApp.Dispose()
+                BGApp = Nothing
+            End If
+
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Error")
 
@@ -152,7 +157,7 @@ Public Class Widget
         Dim TempIcon As Bitmap = New Bitmap(DirGfx & "/" & iconName)
         Dim RectIcon As New Rectangle(0, 0, WidthWidget, HeightWidget)
         ia.SetColorKey(TempIcon.GetPixel(0, 0), TempIcon.GetPixel(0, 0))
-        gx.DrawImage(TempIcon, RectIcon, 0, 0, bmpApp.Width, bmpApp.Height, GraphicsUnit.Pixel, ia)
+        gx.DrawImage(TempIcon, RectIcon, 0, 0, TempIcon.Width, TempIcon.Height, GraphicsUnit.Pixel, ia)
         TempIcon.Dispose()
         TempIcon = Nothing
     End Sub

@@ -28,6 +28,11 @@ Public Class Part010Tests
     End Sub
 
     <Fact>
+    Public Sub UnlockedWithNoItemsItDrawsWithoutAnError()
+        Stores.WithSettings("EvriTo", {"numInfoItems=0"}, Sub() Assert.Empty(Host.MessageBoxes(Sub() Host.Draw(Host.Load("EvriTo", unlocked:=True)))))
+    End Sub
+
+    <Fact>
     Public Sub ATapStartsTheItemsProgramWithItsArguments()
         Dim touched As String = Path.Combine(Path.GetTempPath(), "evrito-" & Guid.NewGuid().ToString("N"))
         Stores.WithSettings("EvriTo", {"numInfoItems=1", "infoItem1=Now, SystemState.Date", "exe1=/usr/bin/touch;" & touched},

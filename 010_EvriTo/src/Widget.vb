@@ -273,8 +273,8 @@ Public Class Widget
                             iconH = (BGApp.Height - 10.0F) / item.getIcon().Height * 100.0F
                         End If
                         widgetMgr.showImageAt(item.getIcon(), x, y, iconH, clickId, clickInfo)
-                        ' Text starts after the icon plus a margin.
-                        x = x + item.getIcon().Width + MARGIN
+                        ' Text starts after the icon, as drawn, plus a margin.
+                        x = x + item.getIcon().Width * iconH \ 100 + MARGIN
                     End If
 
                     ' Without a configured program, the item's settings string is passed as click
@@ -322,6 +322,13 @@ Public Class Widget
                 imgRight.Dispose()
                 imgRight = Nothing
             End If
+            If (BGApp IsNot Nothing) Then
+                BGApp.Dispose()
+                BGApp = Nothing
+            End If
+            For Each item As RegInfoItem In infoItems
+                If (item.getIcon() IsNot Nothing) Then item.getIcon().Dispose()
+            Next
         Catch ex As Exception
             MsgBox("DisposeWidget() error: " & ex.Message, MsgBoxStyle.Critical, "Error")
         End Try
@@ -412,6 +419,7 @@ Public Class Widget
                 regKey = rootKey.OpenSubKey(keyPath, False)
                 Dim regValue As Object = rootKey.GetValue(arr.GetValue(2))
                 log.log(4.0F, "value: " & arr.GetValue(2))
+                If Not regKey Is Nothing Then regKey.Close()
                 ' The registry item stores only the root, path and value name. The value itself is
                 ' read again on each getText.
                 infoItems.Add(New RegInfoItem(key, itemIcon, itemExe, Trim(arr.GetValue(0)), rootKey, keyPath, Trim(arr.GetValue(2)), showEmptyItems, log))
@@ -629,7 +637,7 @@ Public Class Widget
                     ' between refreshes.
                     Dim key As RegistryKey = _rootKey.OpenSubKey(_subkey, False)
                     val = key.GetValue(_valueName)
-                    _rootKey.Close()
+                    key.Close()
                 End If
 
 

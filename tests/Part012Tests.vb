@@ -149,6 +149,23 @@ Public Class Part012Tests
     End Sub
 
     <Fact>
+    Public Sub AnUpdateAllWaitsForTheSingleUpdateStillRunning()
+        IO.File.Copy(Path.Combine(service.Folder, "eur/uk/london.txt"), Path.Combine(Folder, "london.txt"))
+        Dim silent As New TcpListener(Net.IPAddress.Loopback, 0)
+        silent.Start()
+        Stores.WithSettings("ZalsaTra", Settings("http://127.0.0.1:" & CType(silent.LocalEndpoint, Net.IPEndPoint).Port),
+            Sub()
+                Dim zalsa As Object = Host.Load("ZalsaTra")
+                Press(zalsa, 0)
+                Press(zalsa, 1)
+                Threading.Thread.Sleep(500)
+                Assert.NotNull(Host.GetField(zalsa, "weather")(0))
+                silent.Stop()
+                WaitFor(Function() Not Host.GetField(zalsa, "updating"))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub TheUpdaterCallsBackOnceWithTheSavedWeatherWhenItFails()
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
         Dim calls As New List(Of String)

@@ -440,10 +440,12 @@ Public Class Widget
             ElseIf id.StartsWith("UPDATE") Then
                 log.log(1, "Update single...")
                 If Not updating Then
+                    updating = True
                     numCitiesUpdating = 1
                     numCitiesUpdated = 0
                     ' Counters are set to one pending city so the handler's completion branch runs
-                    ' after this single callback.
+                    ' after this single callback, which clears updating; until then no other update
+                    ' starts.
                     Dim w As New WeatherUpdater(currentWeatherIndex, locations(currentWeatherIndex), unit, updateOnly, updateType, dirWidget, AddressOf weatherUpdaterHandler, log)
                     Dim t As New Thread(AddressOf w.update)
                     t.Start()

@@ -25,6 +25,16 @@ Public Class Part013Tests
     End Sub
 
     <Fact>
+    Public Sub WithLoggingDeclinedTheClocksStillLoad()
+        Dim lines() As String = IO.File.ReadAllLines(Path.Combine(Host.Widgets, "WMDWorldClock", "settings.txt")).Select(Function(l) If(l.StartsWith("debugLevel="), "debugLevel=4", l)).ToArray()
+        Stores.WithSettings("WMDWorldClock", lines, Sub()
+                                                        Dim clock As Object = Nothing
+                                                        Assert.Single(Host.MessageBoxes(Sub() clock = Host.Load("WMDWorldClock", unlocked:=True)))
+                                                        Assert.Equal(8, Host.GetField(clock, "numCities"))
+                                                    End Sub)
+    End Sub
+
+    <Fact>
     Public Sub LockedItOnlyAsksToVisit()
         Dim clock As Object = Host.Load("WMDWorldClock")
         Host.Draw(clock)

@@ -538,6 +538,9 @@ Partial Public Class Widget
                 Me.imgClockBackground.Dispose()
                 Me.imgClockBackground = Nothing
             End If
+            For Each img As Bitmap In {Me.BGApp, Me.imgSun, Me.imgLeft, Me.imgLeftDisabled, Me.imgRight, Me.imgRightDisabled}
+                If Not img Is Nothing Then img.Dispose()
+            Next
         Catch ex As Exception
             MsgBox("DisposeWidget() error: " & ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "Error")
         End Try

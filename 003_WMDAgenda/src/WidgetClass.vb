@@ -1091,6 +1091,7 @@ Public Class Widget
                                                                 ' 20. It sits just above the icon's bottom edge.
                                                                 widgetMgr.showTextAt(l_wfc.dayHigh & "/" & l_wfc.dayLow, fntWeather, 5 + (DATE_WIDTH - widgetMgr.getTextWidth(l_wfc.dayHigh & "/" & l_wfc.dayLow, fntWeather)) / 2, _
                                                                                      liX - widgetMgr.getTextHeight(l_wfc.dayHigh & "/" & l_wfc.dayLow, fntWeather), rightMargin, 1, False, "", Nothing)
+                                                                imgForecast.Dispose()
                                                             End If
 
                                                         Catch ex As Exception
@@ -1115,6 +1116,7 @@ Public Class Widget
                                                             'draw weather
                                                             liX = widgetMgr.showImageAt(imgWeather, 5, liX - 9, 55, "WEATHER_DETAILS" & d.Day, returnwi)
                                                             widgetMgr.showTextAt(returnwi.getTemps, fntWeather, 5 + (DATE_WIDTH - widgetMgr.getTextWidth(returnwi.getTemps, fntWeather)) / 2, liX - widgetMgr.getTextHeight(returnwi.getTemps, fntWeather), rightMargin, 1, False, "", Nothing)
+                                                            imgWeather.Dispose()
                                                         End If
                                                     End If
 
@@ -1696,14 +1698,17 @@ Public Class Widget
     Sub updateData()
 
         ' A refresh already running makes later calls return at once. The click handlers and
-        ' DrawWidget may each start this method on a new thread.
-        If isUpdating Then
-            Exit Sub
-        End If
+        ' DrawWidget may each start this method on a new thread, so the check and the set are
+        ' made under one lock.
+        SyncLock Me
+            If isUpdating Then
+                Exit Sub
+            End If
+            isUpdating = True
+        End SyncLock
 
         Try
 
-            isUpdating = True
             restartUpdate = False
             LastTime = Now
             If isLogging Then
@@ -2025,6 +2030,7 @@ Public Class Widget
                     Dim imgWait As New Bitmap(DirGfx & "/wait.png")
                     widgetMgr.clearClickAreas()
                     Me.widgetMgr.showImageAt(imgWait, (Me.WidthWidget - imgWait.Width) / 2, (Me.HeightWidget - imgWait.Height) / 2, "", Nothing)
+                    imgWait.Dispose()
                 Catch ex As Exception
                     'Image could not load
                 End Try
@@ -2310,6 +2316,8 @@ Public Class Widget
 
                 wMgr.showImageAt(Me.imgButton, x, y, imgWidth, imgHeight, "WEATHER_UPDATE", weatherInfo)
                 y = wMgr.showTextAt(st, Me.fntPanel, x + 5, y + 5, lenUpdate, 1, True, "", Nothing)
+                imgPanel.Dispose()
+                imgWeather.Dispose()
 
                 If Me.isLogging Then
                     Me.log.log(DebugLog.LOG_DEBUG, "Panel weather details displayed")
@@ -2433,6 +2441,8 @@ Public Class Widget
                     '--------------------------------------------------------------------
                     st = weatherInfo.dayShortText
                     y = wMgr.showTextAt(st, Me.fntPanel, x, y + 5, wMgr.getTextWidth(st, Me.fntPanel), 1, True, "", Nothing)
+                    imgPanel.Dispose()
+                    imgGrid.Dispose()
 
                     If Me.isLogging Then
                         Me.log.log(DebugLog.LOG_DEBUG, "Panel weather details displayed")
@@ -3302,6 +3312,7 @@ Public Class Widget
                 Dim dsc As Microsoft.Win32.RegistryKey
 
                 ' Opened read-only; a missing key leaves the previously read data in place.
+                If Not _gorapsWeatherKey Is Nothing Then _gorapsWeatherKey.Close()
                 _gorapsWeatherKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Goraps\GorapsWeather", False)
 
                 If Not _gorapsWeatherKey Is Nothing Then
@@ -3340,8 +3351,10 @@ Public Class Widget
                         currentUpdateTime = "Updated at " & _updateTime.ToShortTimeString
 
                         If currentIcon <> "" Then
+                            If Not _image Is Nothing Then _image.Dispose()
                             _image = New Bitmap(getIconPath(currentIcon))
                         End If
+                        dsc.Close()
                     End If
 
 
@@ -3371,6 +3384,7 @@ Public Class Widget
                             Dim day As New DateTime(days.GetValue(2), days.GetValue(0), days.GetValue(1))
 
                             _weatherInfo.Add(day, New GorapsWeatherItem(day, forecastIcon, tempsHiLo, description, wind, other, getUpdateScript))
+                            dsc.Close()
                         End If
 
                     Next
@@ -3411,7 +3425,7 @@ Public Class Widget
                     Dim l_sub As Microsoft.Win32.RegistryKey
                     Dim l_time As String
                     'Gets updatetime
-                    l_key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Goraps\GorapsWeather", False)
+                    l_key = _gorapsWeatherKey
                     If Not l_key Is Nothing Then
                         l_sub = l_key.OpenSubKey("Page1")
                         If Not l_sub Is Nothing Then
@@ -3437,6 +3451,7 @@ Public Class Widget
                             End If
 
                             'Retrieves date
+                            l_sub.Close()
                             l_sub = l_key.OpenSubKey("Page3")
 
                             Dim itemDate As String = l_sub.GetValue("Day")
@@ -3446,6 +3461,7 @@ Public Class Widget
                             Dim items As String() = Split(itemDate, "/")
 
                             currUpdateTime = New DateTime(items.GetValue(2), items.GetValue(0), items.GetValue(1), hours, minutes, 0)
+                            l_sub.Close()
 
                         End If
                     End If

@@ -132,6 +132,8 @@ Public Class Widget
     Private Declare Auto Function ExtractIconEx Lib "coredll.dll" (ByVal fileName As String, _
 ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() As IntPtr, ByVal nIcons As Integer) As Integer
 
+    Private Declare Function DestroyIcon Lib "coredll.dll" (ByVal hIcon As IntPtr) As Boolean
+
     Dim clickIdActivate As String = ""
     Dim clickIdExe As String = ""
 
@@ -205,6 +207,8 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                     Dim gr As Graphics = Graphics.FromImage(bm)
                     gr.DrawIcon(ico, 0, 0)
                     gr.Dispose()
+                    ico.Dispose()
+                    DestroyIcon(dwIcons)
 
                     Return bm
                 Else
@@ -496,6 +500,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                             ' Every icon is drawn at the default icon's size, so rows line up
                             ' whatever size was extracted.
                             widgetMgr.showImageAt(ico, MARGIN, yPos, imgDefaultIcon.Width, imgDefaultIcon.Height, clickIdActivate & "_Icon" & ItemCount, p.title)
+                            If Not ico Is imgDefaultIcon Then ico.Dispose()
 
                             yPos = widgetMgr.showTextAt(p.title, fntTitle, 7 + imgDefaultIcon.Width, yPos, textWidth - imgDefaultIcon.Width, 1, True, clickIdActivate & ItemCount, p.title)
 
@@ -648,6 +653,21 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                 imgKill = Nothing
             End If
 
+            If Not (imgMemory Is Nothing) Then
+                imgMemory.Dispose()
+                imgMemory = Nothing
+            End If
+
+            If Not (imgDefaultIcon Is Nothing) Then
+                imgDefaultIcon.Dispose()
+                imgDefaultIcon = Nothing
+            End If
+
+            If Not (BGApp Is Nothing) Then
+                BGApp.Dispose()
+                BGApp = Nothing
+            End If
+
         Catch DisposeError As Exception
             MsgBox("DisposeWidget() error: " & DisposeError.Message, MsgBoxStyle.Critical, "Error")
         End Try
@@ -727,7 +747,8 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
             For Each pr As PROCESSENTRY32.WMDProcess In p
 
                 ' Any exception here or below ends the scan, and the items gathered so far are
-                ' still returned.
+                ' still returned. A process left out of the list is disposed at the end.
+                Dim listed As Integer = retArray.Count
                 Dim pp As Process = Process.GetProcessById(pr.ProcessId)
 
                 If pp.MainWindowHandle <> 0 Then
@@ -766,6 +787,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                     End If
                 End If
 
+                If retArray.Count = listed Then pp.Dispose()
             Next
 
             Return retArray

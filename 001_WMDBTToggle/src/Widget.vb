@@ -94,6 +94,9 @@ Public Class Widget
                 bluetoothBmp.Dispose()
                 bluetoothBmp = Nothing
             End If
+            For Each img As Bitmap In {imgBackground, imgOn, imgOff}
+                If img IsNot Nothing Then img.Dispose()
+            Next
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Dispose Widget Error")
@@ -107,6 +110,7 @@ Public Class Widget
                 ' WaitForExit blocks the calling thread until the helper exits.
                 myProcess = System.Diagnostics.Process.Start(DirWidget & "/btonoff.exe", "")
                 myProcess.WaitForExit()
+                myProcess.Dispose()
             Else
                 MsgBox("Please visit http://widgets.example/bttoggle for more information.", MsgBoxStyle.OkOnly, "WMD-BTToggle")
             End If

@@ -9,8 +9,9 @@ typedef struct {
     int BackupBatteryLifeTime, BackupBatteryFullLifeTime;
 } SYSTEM_POWER_STATUS_EX;
 
-/* Battery percentage and mains power from BatteryLifePercent and ACLineStatus. */
-int GetSystemPowerStatusEx(SYSTEM_POWER_STATUS_EX *sps)
+/* Battery percentage and mains power from BatteryLifePercent and ACLineStatus, read anew on every
+   call whatever fUpdate asks. */
+int GetSystemPowerStatusEx(SYSTEM_POWER_STATUS_EX *sps, int fUpdate)
 {
     memset(sps, 0, sizeof *sps);
     sps->BatteryLifePercent = (unsigned char)device_state_read("BatteryLifePercent", 100);

@@ -50,6 +50,7 @@ Public Class Widget
             ' between, the cached imgWidget is drawn again.
             If DateDiff(DateInterval.Second, lastTime, Now) > 1 Then
                 lastTime = Now
+                If imgWidget IsNot Nothing Then imgWidget.Dispose()
                 imgWidget = New Bitmap(WidthWidget, HeightWidget)
 
                 Using bg As Graphics = Graphics.FromImage(imgWidget)
@@ -57,7 +58,7 @@ Public Class Widget
 
                     Try
                         ' If this call throws, SPS keeps the previous reading.
-                        GetSystemPowerStatusEx(SPS)
+                        GetSystemPowerStatusEx(SPS, True)
                     Catch ex As Exception
 
                     End Try
@@ -130,6 +131,9 @@ Public Class Widget
                 imgBg.Dispose()
                 imgBg = Nothing
             End If
+            For Each img As Bitmap In {imgBattRe, imgBattGr, imgBattYe, imgBattEmpty, imgSign, imgSignEmpty, imgAntenna, imgBattery}
+                If img IsNot Nothing Then img.Dispose()
+            Next
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Dispose Widget Error")
         End Try
@@ -178,5 +182,5 @@ Public Class Widget
         Public BackupBatteryLifeTime As Int32
         Public BackupBatteryFullLifeTime As Int32
     End Structure
-    Private Declare Function GetSystemPowerStatusEx Lib "coredll" (ByRef sps As SYSTEM_POWER_STATUS_EX) As Boolean
+    Private Declare Function GetSystemPowerStatusEx Lib "coredll" (ByRef sps As SYSTEM_POWER_STATUS_EX, ByVal fUpdate As Boolean) As Boolean
 End Class

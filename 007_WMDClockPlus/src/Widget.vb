@@ -253,7 +253,7 @@ Public Class Widget
     ''' </summary>
     <System.Runtime.InteropServices.DllImport("coredll", EntryPoint:="GetSystemPowerStatusEx")> _
     Private Shared Function GetSystemPowerStatusEx( _
-    ByRef sps As SYSTEM_POWER_STATUS_EX) As Boolean
+    ByRef sps As SYSTEM_POWER_STATUS_EX, ByVal fUpdate As Boolean) As Boolean
 
     End Function
 
@@ -2487,7 +2487,7 @@ Public Class Widget
                 End If
             ElseIf myIcon = "battery" Then
                 Try
-                    GetSystemPowerStatusEx(SPS)
+                    GetSystemPowerStatusEx(SPS, True)
 
                     Dim batteryLevel As Integer = SPS.BatteryLifePercent
                     Dim img As Bitmap = imgBatteryCharged
@@ -2566,7 +2566,7 @@ Public Class Widget
                 End Try
             ElseIf myIcon = "batterysmall" Then
                 Try
-                    GetSystemPowerStatusEx(SPS)
+                    GetSystemPowerStatusEx(SPS, True)
 
                     Dim batteryLevel As Integer = SPS.BatteryLifePercent
                     Dim img As Bitmap = imgBatteryCharged

@@ -652,21 +652,9 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                 imgKill.Dispose()
                 imgKill = Nothing
             End If
-
-            If Not (imgMemory Is Nothing) Then
-                imgMemory.Dispose()
-                imgMemory = Nothing
-            End If
-
-            If Not (imgDefaultIcon Is Nothing) Then
-                imgDefaultIcon.Dispose()
-                imgDefaultIcon = Nothing
-            End If
-
-            If Not (BGApp Is Nothing) Then
-                BGApp.Dispose()
-                BGApp = Nothing
-            End If
+            For Each img As Bitmap In {imgMemory, imgDefaultIcon, BGApp}
+                If Not (img Is Nothing) Then img.Dispose()
+            Next
 
         Catch DisposeError As Exception
             MsgBox("DisposeWidget() error: " & DisposeError.Message, MsgBoxStyle.Critical, "Error")

@@ -466,7 +466,6 @@ Public Class Widget
                 Dim dResult As New DateTime
                 dResult = DateTime.MaxValue
 
-                Dim localMachine As RegistryKey = Registry.LocalMachine
                 Dim key(3) As RegistryKey
                 key(1) = _gorapsWeatherKey
 

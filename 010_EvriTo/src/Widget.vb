@@ -327,7 +327,7 @@ Public Class Widget
                 BGApp = Nothing
             End If
             For Each item As RegInfoItem In infoItems
-                If (item.getIcon() IsNot Nothing) Then item.getIcon().Dispose()
+                item.disposeIcon()
             Next
         Catch ex As Exception
             MsgBox("DisposeWidget() error: " & ex.Message, MsgBoxStyle.Critical, "Error")
@@ -674,6 +674,13 @@ Public Class Widget
 
             Return _imgIcon
         End Function
+
+        ''' <summary>
+        ''' Frees the icon if it was loaded; one never drawn is not loaded for this.
+        ''' </summary>
+        Public Sub disposeIcon()
+            If (_imgIcon IsNot Nothing) Then _imgIcon.Dispose()
+        End Sub
 
         Public Function getInfo() As String
             Return _info

@@ -128,13 +128,13 @@ public class clsNotification
 	/// return Ringer
 	/// </summary>
 	/// <returns></returns>
-	SNDFILEINFO mOldSoundFileInfo2 = new SNDFILEINFO();
+	SNDFILEINFO mCurrentSoundFileInfo = new SNDFILEINFO();
 	public SNDFILEINFO GetSound()
 	{
 		// The return value is ignored. On failure, the fields from the previous call are returned
 		// unchanged.
-		SndGetSound(SoundEvent.All, ref mOldSoundFileInfo2);
-		return mOldSoundFileInfo2; 
+		SndGetSound(SoundEvent.All, ref mCurrentSoundFileInfo);
+		return mCurrentSoundFileInfo; 
 	}
 
 

@@ -169,11 +169,9 @@ Public Class Widget
                 updateMgr.setUpdating(True)
                 forceRefresh = False
 
-                Dim colMax As Integer = 10
                 Dim x As Single = ICON_SPACING
                 Dim y As Single = ICON_SPACING
                 Dim yNext As Single = ICON_SPACING
-                Dim col As Integer = 0
 
 
                 ' handleClick is passed in as the click callback. Each id given to showImageAt
@@ -231,12 +229,6 @@ Public Class Widget
                 widgetMgr.showImageAt(img8, x, y, "8", Nothing)
                 x = x + img8.Width + ICON_SPACING
                 widgetMgr.showImageAt(img9, x, y, "9", Nothing)
-
-
-                If colMax < col Then
-                    colMax = col
-                End If
-                col = 0
 
             End If
 

@@ -36,7 +36,7 @@ Partial Public Class Widget
     Private numberOfClocksDisplayed As Integer
 
     Private currentCityIndex As Integer
-    Private previousCityIndex As Integer
+    Private pageFirstCityIndex As Integer
 
     Private fntLocalClock As WidgetFont
     Private fntClock As WidgetFont
@@ -58,11 +58,11 @@ Partial Public Class Widget
         End Sub
 
         ''' <summary>
-        ''' Parses a rule of the form "dayOfWeek,occurrence,month,hh:mm" into a date in utcDate's
-        ''' year. For example, "0,2,3,2:00" gives the second Sunday of March at 02:00. Empty input,
+        ''' Parses a rule of the form "dayOfWeek,occurrence,month,hh:mm" into a date in the year of
+        ''' inYear. For example, "0,2,3,2:00" gives the second Sunday of March at 02:00. Empty input,
         ''' too few fields or any parse error gives Date.MinValue.
         ''' </summary>
-        Public Shared Function convertToDate(ByVal utcDate As DateTime, ByVal s As String) As Date
+        Public Shared Function convertToDate(ByVal inYear As DateTime, ByVal s As String) As Date
             Try
 
                 'return minDate if the input string is empty
@@ -70,55 +70,55 @@ Partial Public Class Widget
                     Return Date.MinValue
                 End If
 
-                Dim arr1() As String = s.Split(",")
+                Dim ruleFields() As String = s.Split(",")
 
                 ' Fewer than four comma-separated fields cannot describe a rule, so it falls back
                 ' to MinValue instead of failing on the index.
-                If arr1.Length < 4 Then
+                If ruleFields.Length < 4 Then
                     Return Date.MinValue
                 End If
 
-                Dim arrTime() As String = arr1(3).Split(":")
+                Dim arrTime() As String = ruleFields(3).Split(":")
                 Dim hour As Integer = CInt(arrTime(0))
                 Dim min As Integer = CInt(arrTime(1))
 
                 ' DaysInMonth throws for a month outside 1..12. The Catch below turns that into
                 ' MinValue.
-                Dim daysInMonth As Integer = System.DateTime.DaysInMonth(utcDate.Year, CInt(arr1(2)))
-                Dim occurrencesLeft As Integer = daysInMonth
+                Dim daysInMonth As Integer = System.DateTime.DaysInMonth(inYear.Year, CInt(ruleFields(2)))
+                Dim wantedOccurrence As Integer = daysInMonth
 
                 'Get the # of occurrences to count
-                If LCase(arr1(1)) <> "last" Then
-                    occurrencesLeft = CInt(arr1(1))
+                If LCase(ruleFields(1)) <> "last" Then
+                    wantedOccurrence = CInt(ruleFields(1))
                 End If
 
                 Dim currentDate As Date
-                Dim countLastMatch As Integer
+                Dim lastMatchDay As Integer
                 Dim countOccurrences As Integer = 0
                 Dim day As Integer = 0
 
-                For day = 1 To System.DateTime.DaysInMonth(utcDate.Year, CInt(arr1(2)))
-                    currentDate = New DateTime(utcDate.Year, CInt(arr1(2)), day)
+                For day = 1 To System.DateTime.DaysInMonth(inYear.Year, CInt(ruleFields(2)))
+                    currentDate = New DateTime(inYear.Year, CInt(ruleFields(2)), day)
 
                     ' The day field is compared numerically against DayOfWeek, so it must be a
                     ' number with Sunday = 0. A bigger occurrence than the month holds ends on the
                     ' last match, and 0 or less stops on the first match.
-                    If currentDate.DayOfWeek = arr1(0) Then
+                    If currentDate.DayOfWeek = ruleFields(0) Then
                         countOccurrences = countOccurrences + 1
-                        countLastMatch = currentDate.Day
+                        lastMatchDay = currentDate.Day
 
-                        If countOccurrences >= occurrencesLeft Then
+                        If countOccurrences >= wantedOccurrence Then
                             Exit For
                         End If
                     End If
                 Next
 
                 ' No weekday matched, so there is no date to build.
-                If countLastMatch = 0 Then
+                If lastMatchDay = 0 Then
                     Return Date.MinValue
                 End If
 
-                Dim myDate As New DateTime(utcDate.Year, CInt(arr1(2)), countLastMatch, hour, min, 0)
+                Dim myDate As New DateTime(inYear.Year, CInt(ruleFields(2)), lastMatchDay, hour, min, 0)
 
                 Return myDate
             Catch ex As Exception
@@ -226,13 +226,12 @@ Partial Public Class Widget
                 Dim msgResult As MsgBoxResult = MsgBox("Debug logging is activated. Do you want to log?" & vbCrLf & "(You can deactivate logging via the settings.txt file)", MsgBoxStyle.YesNo, "WMD-WorldClock")
 
                 If msgResult = vbYes Then
-                    Me.log = Nothing
                     Me.log = New DebugLog(DirWidget & "/Log.txt", 100, debugLevel)
                 Else
-                    Me.log = New DebugLog(DirWidget & "/Log.txt", 100, CStr(0.0F))
+                    Me.log = New DebugLog(DirWidget & "/Log.txt", 100, "0")
                 End If
             Else
-                Me.log = New DebugLog(DirWidget & "/Log.txt", 100, CStr(0.0F))
+                Me.log = New DebugLog(DirWidget & "/Log.txt", 100, "0")
             End If
 
             'Load custom settings    
@@ -260,7 +259,7 @@ Partial Public Class Widget
             Dim startInfo As String
             Dim endInfo As String
 
-            Dim i As Double
+            Dim i As Integer
 
             ' The loop bound is inclusive, so it writes indices 0 through
             ' MAX_DAYLIGHTSAVINGS_ITEMS (26 slots). An entry needs both Start and End, otherwise
@@ -270,9 +269,9 @@ Partial Public Class Widget
                 endInfo = timeZoneSettings.getSetting("DLZ" & i & ".End", "")
 
                 If Not (startInfo = "" Or endInfo = "") Then
-                    daylightSavings(CInt(i)) = New DaylightSavingsInfo(startInfo, endInfo)
+                    daylightSavings(i) = New DaylightSavingsInfo(startInfo, endInfo)
                 Else
-                    daylightSavings(CInt(i)) = Nothing
+                    daylightSavings(i) = Nothing
                 End If
             Next
 
@@ -299,8 +298,8 @@ Partial Public Class Widget
 
                 ' Builds keys such as "GMT+5.5.Cities" or "GMT-3.Cities". Cultures that write 5.5
                 ' as "5,5" would miss the key without the replace.
-                Dim gmtOffsets As String = offset.ToString.Replace(",", ".")
-                Dim gmtCitiesSetting As String = LCase(timeZoneSettings.getSetting("GMT" & gmtOffsetSign & gmtOffsets & ".Cities", ""))
+                Dim offsetText As String = offset.ToString.Replace(",", ".")
+                Dim gmtCitiesSetting As String = LCase(timeZoneSettings.getSetting("GMT" & gmtOffsetSign & offsetText & ".Cities", ""))
 
                 If gmtCitiesSetting <> "" Then
                     arrGmtCities = gmtCitiesSetting.Split(",")
@@ -442,7 +441,7 @@ Partial Public Class Widget
 
                 ' Remembers the first city of this page. LEFT steps back from it and RIGHT falls
                 ' back to it.
-                Me.previousCityIndex = Me.currentCityIndex
+                Me.pageFirstCityIndex = Me.currentCityIndex
 
                 Dim clocksDrawn As Integer
                 clocksDrawn = 0
@@ -496,7 +495,7 @@ Partial Public Class Widget
                                 ' Left is enabled only past the first page. Its target may be
                                 ' negative and is clamped in handleClick.
                                 If cityIndex >= Me.numberOfClocksDisplayed Then
-                                    Me.widgetMgr.showImageAt(Me.imgLeft, 5, Me.HeightWidget - Me.imgLeft.Height - 3, "LEFT", Me.previousCityIndex - Me.numberOfClocksDisplayed)
+                                    Me.widgetMgr.showImageAt(Me.imgLeft, 5, Me.HeightWidget - Me.imgLeft.Height - 3, "LEFT", Me.pageFirstCityIndex - Me.numberOfClocksDisplayed)
                                 Else
                                     Me.widgetMgr.showImageAt(Me.imgLeftDisabled, 5, Me.HeightWidget - Me.imgLeft.Height - 3, "", Nothing)
                                 End If
@@ -615,7 +614,7 @@ Partial Public Class Widget
 
                 ' Past the last city, paging keeps the current page.
                 If nextCityIndex >= Me.numCities Then
-                    nextCityIndex = Me.previousCityIndex
+                    nextCityIndex = Me.pageFirstCityIndex
                 End If
 
                 Me.currentCityIndex = nextCityIndex

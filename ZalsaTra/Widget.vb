@@ -383,8 +383,6 @@ Public Class Widget
 
     Public Function handleClick(ByVal id As String, ByVal info As ClickInfo, ByVal rect As Rectangle) As Boolean
         Try
-            Dim s As String = ""
-
             If id.StartsWith("NEXT_CITY") Then
                 currentWeatherIndex += 1
                 ' Moves forward to the next slot with weather and wraps to 0 past the end. If no
@@ -412,19 +410,19 @@ Public Class Widget
                 forceRefresh = True
 
             ElseIf id = "BROWSE" Then
-                Dim i As New ProcessStartInfo
-                i.UseShellExecute = True
+                Dim browserStart As New ProcessStartInfo
+                browserStart.UseShellExecute = True
                 ' Stored locations separate their parts with "|"; these become "/" path segments
                 ' in the forecast URL.
-                i.FileName = "http://www.accuweather.com/m/en-us/" & Replace(locations(currentWeatherIndex), "|", "/") & "/Forecast.aspx?md=1"
-                Process.Start(i)
+                browserStart.FileName = "http://www.accuweather.com/m/en-us/" & Replace(locations(currentWeatherIndex), "|", "/") & "/Forecast.aspx?md=1"
+                Process.Start(browserStart)
 
             ElseIf id.StartsWith("DETAILS") Then
                 ' The panel opens only when the clicked item carries a WeatherForecast. Otherwise
                 ' the click is ignored.
-                Dim t As WeatherForecast = CType(info.getInfo, WeatherForecast)
-                If t IsNot Nothing Then
-                    panelWeatherForecast = t
+                Dim forecast As WeatherForecast = CType(info.getInfo, WeatherForecast)
+                If forecast IsNot Nothing Then
+                    panelWeatherForecast = forecast
                     panel = PANEL_DETAILS
                     showPanel = True
                 End If
@@ -560,13 +558,13 @@ Public Class Widget
             ' thread can call back.
             If numCitiesUpdated >= numCitiesUpdating Then
                 ' Done updating: update the list of cities to be stored in the cities.txt file
-                Dim wSet As New WidgetSettings(dirWidget & "/cities.txt")
+                Dim citiesFile As New WidgetSettings(dirWidget & "/cities.txt")
                 ' The file is rewritten from scratch with only the slots that returned a city name
                 ' this run. Slots that failed or were skipped are dropped from it.
-                wSet.clearSettings()
+                citiesFile.clearSettings()
                 For i = 0 To 4
                     If updatedCities(i) <> "" Then
-                        wSet.addSetting(updatedLocations(i), updatedCities(i))
+                        citiesFile.addSetting(updatedLocations(i), updatedCities(i))
                     End If
                 Next
                 LastUpdate = DateTime.Now

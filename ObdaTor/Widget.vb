@@ -95,10 +95,10 @@ Public Class Widget
 
     'Keep track of what items we are showing
     Dim nextItemIndex As Integer = 0
-    Dim previousNextItemIndex As Integer = 0
+    Dim pageStartIndex As Integer = 0
     Dim numberOfItemsDisplayed As Integer = 0
 
-    Dim upDownQueue As New Stack(Of Integer)
+    Dim pageStartStack As New Stack(Of Integer)
 
     Private Declare Auto Function GetWindowText Lib "coredll.dll" (ByVal hwnd As IntPtr, ByVal lpString As _
         StringBuilder, ByVal cch As Integer) As Integer
@@ -423,7 +423,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
             ' Seed the page stack with the first page start, 0. The up arrow stays disabled on the
             ' first page, so this entry is normally never popped.
-            upDownQueue.Push(nextItemIndex)
+            pageStartStack.Push(nextItemIndex)
 
         Catch LoadError As Exception
             MsgBox("LoadWidget() error: " & LoadError.Message, MsgBoxStyle.Critical, "Error")
@@ -538,7 +538,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                     End Try
                 End If
 
-                previousNextItemIndex = nextStartIndex
+                pageStartIndex = nextStartIndex
 
                 '
                 'Do up/down proximity
@@ -554,7 +554,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
 
                 ' The up arrow is enabled only when this page does not start at the first item.
-                If (previousNextItemIndex > 0) Then
+                If (pageStartIndex > 0) Then
                     Try
                         widgetMgr.showImageAt(imgUp, imgUpDownPos, MARGIN, clickIdUp, Nothing)
 
@@ -595,9 +595,9 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                 End If
 
                 ' Undo the advance made while drawing, so a redraw without paging starts again at
-                ' the first item of this page. This must come after the down arrow at 505 has
+                ' the first item of this page. This must come after the down arrow above has
                 ' captured the advanced index.
-                nextItemIndex = previousNextItemIndex
+                nextItemIndex = pageStartIndex
 
                 If isUnlocked = False Then
                     Dim lStartX As Integer = (WidthWidget - widgetMgr.getTextWidth("Visit http://widgethome.example", fntExe)) / 2
@@ -699,8 +699,8 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
             End Select
 
-        Catch LogoError As Exception
-            MsgBox("GetDimension() error: " & LogoError.Message, MsgBoxStyle.Critical, "Error")
+        Catch DimensionError As Exception
+            MsgBox("GetDimension() error: " & DimensionError.Message, MsgBoxStyle.Critical, "Error")
         End Try
 
     End Function
@@ -708,7 +708,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
     Public Sub logQueue()
         ' Stack.ToArray lists the top first, so the most recent page start is logged first.
-        Dim aStack As Integer() = upDownQueue.ToArray
+        Dim aStack As Integer() = pageStartStack.ToArray
 
 
         Dim stackStr As String = ""
@@ -837,7 +837,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
 
                 ' Save the start of the page being left so UP can return to it. nextItemIndex
                 ' itself cannot be used here because DrawWidget has already reset it.
-                upDownQueue.Push(previousNextItemIndex)
+                pageStartStack.Push(pageStartIndex)
 
                 nextItemIndex = index
 
@@ -851,7 +851,7 @@ ByVal nIconIndex As Integer, ByVal phiconLarge() As IntPtr, ByVal phiconSmall() 
                 Try
                     ' The stack was seeded with 0 in LoadWidget. An empty stack throws, and that
                     ' case falls back to the first page.
-                    nextItemIndex = upDownQueue.Pop
+                    nextItemIndex = pageStartStack.Pop
                 Catch e As Exception
                     nextItemIndex = 0
                 End Try

@@ -70,50 +70,49 @@ Public Class Widget
                 isUnlocked = True
             End If
 
-            Dim set1 As WidgetSettings = New WidgetSettings(DirWidget & "/settings.txt")
-            Dim p0 As String = LCase(set1.getSetting("debugLevel", "none"))
+            Dim settings As WidgetSettings = New WidgetSettings(DirWidget & "/settings.txt")
+            Dim debugLevel As String = LCase(settings.getSetting("debugLevel", "none"))
 
             ' If the user declines, a log is still created with level "0". That keeps every later
             ' log.log call working on an object instead of Nothing.
-            If (p0 <> "none") Then
+            If (debugLevel <> "none") Then
                 Dim result As MsgBoxResult = MsgBox("Debug logging is activated. Do you want to log?" & vbNewLine & _
                                                     "(You can deactivate logging via the settings.txt file)", _
                                                      MsgBoxStyle.YesNo, "LORVIDOR-RegInfo")
                 If (result = MsgBoxResult.Yes) Then
-                    log = Nothing
-                    log = New DebugLog(DirWidget + "/Log.txt", 100, p0)
+                    log = New DebugLog(DirWidget + "/Log.txt", 100, debugLevel)
                 Else
-                    log = New DebugLog(DirWidget + "/Log.txt", 100, CStr(0.0F))
+                    log = New DebugLog(DirWidget + "/Log.txt", 100, "0")
                 End If
             Else
-                log = New DebugLog(DirWidget + "/Log.txt", 100, CStr(0.0F))
+                log = New DebugLog(DirWidget + "/Log.txt", 100, "0")
             End If
 
             ' Skin graphics are taken from gfx/skins/<skin>. The background, arrow bitmaps and
             ' widget size all come from this folder.
-            DirGfx = BaseDirGfx & "/skins/" & set1.getSetting("skin", "default")
+            DirGfx = BaseDirGfx & "/skins/" & settings.getSetting("skin", "default")
 
             ' read the font definitions:
-            Dim family As String = set1.getSetting("fntText.Family", "Verdana")
-            Dim size As String = set1.getSetting("fntText.Size", 9)
-            Dim colorStr As String = set1.getSetting("fntText.Color", "255,255,255")
-            Dim style As String = set1.getSetting("fntText.Style", "Regular")
+            Dim family As String = settings.getSetting("fntText.Family", "Verdana")
+            Dim size As String = settings.getSetting("fntText.Size", 9)
+            Dim colorStr As String = settings.getSetting("fntText.Color", "255,255,255")
+            Dim style As String = settings.getSetting("fntText.Style", "Regular")
             fntText = New WidgetFont(family, size, style, colorStr, scale)
 
-            family = set1.getSetting("fntTitle.Family", "Verdana")
-            size = set1.getSetting("fntTitle.Size", 9)
-            colorStr = set1.getSetting("fntTitle.Color", "128,6,0")
-            style = set1.getSetting("fntTitle.Style", "Bold")
+            family = settings.getSetting("fntTitle.Family", "Verdana")
+            size = settings.getSetting("fntTitle.Size", 9)
+            colorStr = settings.getSetting("fntTitle.Color", "128,6,0")
+            style = settings.getSetting("fntTitle.Style", "Bold")
             fntTitle = New WidgetFont(family, size, style, colorStr, scale)
 
-            keySeparator = set1.getSetting("keySeparator", ",")
+            keySeparator = settings.getSetting("keySeparator", ",")
             ' numInfoItems sets how many infoItemN/iconN/exeN triples are read, numbered from 1.
             ' With 0 the list stays empty.
-            Dim numItems As Integer = set1.getSetting("numInfoItems", 0)
-            showEmptyItems = set1.getSetting("showEmptyItems", False)
-            refreshRate = set1.getSetting("refreshRate", "3")
-            fntShadow = set1.getSetting("fntShadow", False)
-            autoRotate = set1.getSetting("autoRotate", False)
+            Dim numItems As Integer = settings.getSetting("numInfoItems", 0)
+            showEmptyItems = settings.getSetting("showEmptyItems", False)
+            refreshRate = settings.getSetting("refreshRate", "3")
+            fntShadow = settings.getSetting("fntShadow", False)
+            autoRotate = settings.getSetting("autoRotate", False)
 
             Dim info As String
             Dim icon As String
@@ -123,11 +122,11 @@ Public Class Widget
             If (isUnlocked) Then
                 Dim i As Integer
                 For i = 1 To numItems
-                    info = set1.getSetting("infoItem" & i, "")
-                    icon = set1.getSetting("icon" & i, "")
-                    exe = set1.getSetting("exe" & i, "")
+                    info = settings.getSetting("infoItem" & i, "")
+                    icon = settings.getSetting("icon" & i, "")
+                    exe = settings.getSetting("exe" & i, "")
                     log.log(4.0F, vbNewLine & "Add item: " & info & vbNewLine & "Icon: " & icon & vbNewLine & "Exe: " & exe)
-                    addRegKey(info, icon, exe)
+                    addInfoItem(info, icon, exe)
                 Next
             End If
 
@@ -365,14 +364,14 @@ Public Class Widget
     ''' "prefix, SystemState.Name" makes a status item. "prefix, ROOT\path, valueName" makes a
     ''' registry item. Input that matches none of these adds nothing.
     ''' </summary>
-    Private Sub addRegKey(ByVal key As String, ByVal itemIcon As String, ByVal itemExe As String)
+    Private Sub addInfoItem(ByVal key As String, ByVal itemIcon As String, ByVal itemExe As String)
         Try
             log.log(4.0F, "key: " & key)
             Dim arr() As String = Split(key, keySeparator)
             ' A setting without a separator has no second part. The exception is logged and the
             ' item is skipped.
             Dim subVal As String = Trim(arr.GetValue(1))
-            log.log(4.0F, "addRegKey(): " & key & ", " & subVal)
+            log.log(4.0F, "addInfoItem(): " & key & ", " & subVal)
             If (arr.Length = 2 And LCase(subVal) = "icon") Then
                 log.log(4.0F, "Adding icon item: " & key)
                 infoItems.Add(New RegInfoItem(key, itemIcon, itemExe, Trim(arr.GetValue(0)), "icon", showEmptyItems, log))
@@ -408,12 +407,12 @@ Public Class Widget
                     Return
                 End If
 
-                Dim tmp As String = Trim(arr.GetValue(1))
-                log.log(4.0F, tmp & " len: " & Len(tmp) & " - " & Len(root))
+                Dim fullKeyPath As String = Trim(arr.GetValue(1))
+                log.log(4.0F, fullKeyPath & " len: " & Len(fullKeyPath) & " - " & Len(root))
                 ' This strips the root and its backslash. For "HKLM\Software\X" (15 characters)
                 ' and root "hklm" (4), it keeps the right 15 - 4 - 1 = 10 characters,
                 ' "Software\X".
-                Dim keyPath As String = Trim(Right(tmp, Len(tmp) - Len(root) - 1))
+                Dim keyPath As String = Trim(Right(fullKeyPath, Len(fullKeyPath) - Len(root) - 1))
                 log.log(4.0F, "keyPath: " & keyPath)
                 Dim regKey As RegistryKey = Nothing
                 regKey = rootKey.OpenSubKey(keyPath, False)
@@ -562,15 +561,15 @@ Public Class Widget
                                   Microsoft.WindowsMobile.Status.SystemState.CalendarAppointment.Subject
                         End If
                     ElseIf (_state = "phonemissedcalls") Then
-                        Dim tmp As String = Microsoft.WindowsMobile.Status.SystemState.PhoneLastIncomingCallerName
+                        Dim callerName As String = Microsoft.WindowsMobile.Status.SystemState.PhoneLastIncomingCallerName
                         ' The caller name is followed by ", " only when it is known, so a number
                         ' can stand alone.
-                        If (tmp <> "") Then
-                            tmp = tmp & ", "
+                        If (callerName <> "") Then
+                            callerName = callerName & ", "
                         End If
                         val = "Number of missed calls: " & Microsoft.WindowsMobile.Status.SystemState.PhoneMissedCalls
                         If (Microsoft.WindowsMobile.Status.SystemState.PhoneMissedCalls > 0) Then
-                            val = val & vbNewLine & " (last number: " & tmp & Microsoft.WindowsMobile.Status.SystemState.PhoneLastIncomingCallerNumber & ")"
+                            val = val & vbNewLine & " (last number: " & callerName & Microsoft.WindowsMobile.Status.SystemState.PhoneLastIncomingCallerNumber & ")"
                         End If
                     ElseIf (_state = "phoneoperatorname") Then
                         val = "Operator name: " & Microsoft.WindowsMobile.Status.SystemState.PhoneOperatorName

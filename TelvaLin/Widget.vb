@@ -467,11 +467,11 @@ Public Class Widget
 
                     xTextOffset = imgLeft.Width
                     ' Text width left between the arrows, for example 460 - 40 - 40 - 10 = 370.
-                    Dim realxTextOffset As Integer = WidthWidget - imgLeft.Width - imgRight.Width - 10
-                    Dim tmpString = widgetMgr.getTextWidth(Now.ToString(dateFormat), fntDay)
+                    Dim appointmentTextWidth As Integer = WidthWidget - imgLeft.Width - imgRight.Width - 10
+                    Dim dateWidth = widgetMgr.getTextWidth(Now.ToString(dateFormat), fntDay)
 
 
-                    rightMargin = WidthWidget - tmpString
+                    rightMargin = WidthWidget - dateWidth
                     lineLength = WidthWidget - 5
 
                     'show date
@@ -572,7 +572,7 @@ Public Class Widget
                                     Dim timeData As String = ""
                                     Dim extraData = ""
                                     Dim subjectData As String
-                                    Dim tmpWidgetFont As WidgetFont
+                                    Dim appointmentFont As WidgetFont
 
                                     If oneApp.Subject = "" Then
                                         subjectData = "(no subject)"
@@ -586,7 +586,7 @@ Public Class Widget
                                         If (DateDiff(DateInterval.Day, appStartTime, appEndTime) > 1) Then
                                             extraData = "[" & appEndTime.ToString(dateFormat) & "] "
                                         End If
-                                        tmpWidgetFont = fntAllDayAppointments
+                                        appointmentFont = fntAllDayAppointments
 
                                     Else
                                         'if datestart<today, we show both date and time - maybe we check days>1
@@ -611,12 +611,12 @@ Public Class Widget
                                         ' The highlight order is in progress first, then
                                         ' recurring, then plain.
                                         If (appStartTime <= Now And Now <= appEndTime) Then
-                                            tmpWidgetFont = fntActiveAppointments
+                                            appointmentFont = fntActiveAppointments
 
                                         ElseIf oneApp.IsRecurring Then
-                                            tmpWidgetFont = fntRecurringAppointments
+                                            appointmentFont = fntRecurringAppointments
                                         Else
-                                            tmpWidgetFont = fntAppointments
+                                            appointmentFont = fntAppointments
                                         End If
 
                                     End If
@@ -626,7 +626,7 @@ Public Class Widget
                                     ' several days.
                                     If timeData <> "" Then subjectData = ": " & subjectData
                                     Dim oldyboxt = y
-                                    y = widgetMgr.showTextAt(timeData & extraData & subjectData, tmpWidgetFont, xTextOffset, y, realxTextOffset, 2, False, appKey, oneApp)
+                                    y = widgetMgr.showTextAt(timeData & extraData & subjectData, appointmentFont, xTextOffset, y, appointmentTextWidth, 2, False, appKey, oneApp)
                                     hasAppointments = True
 
                                     ' Keeps y from moving up, so text drawn later starts below the
@@ -737,8 +737,8 @@ Public Class Widget
 
                 If Not isUnlocked Then
                     Dim unlockedString As String = "http://calendarwidget.example/unlock"
-                    Dim tmpString As Integer = widgetMgr.getTextWidth(unlockedString, fntNoAppointments)
-                    widgetMgr.showTextAt(unlockedString, fntNoAppointments, xTextOffset, y, tmpString, 1, True)
+                    Dim unlockedWidth As Integer = widgetMgr.getTextWidth(unlockedString, fntNoAppointments)
+                    widgetMgr.showTextAt(unlockedString, fntNoAppointments, xTextOffset, y, unlockedWidth, 1, True)
                 End If
                 myLog(4, "Next app start: " & nextAppointmentStartTime.ToString("dd/MM/yyyy HH:mm:ss") & ", next app end: " & nextAppointmentEndTime.ToString("dd/MM/yyyy HH:mm:ss"))
 
@@ -1022,7 +1022,7 @@ Public Class Widget
             Dim sDate As DateTime = startDate
             Dim abuf As DateTime
 
-            Dim tmpList As New ArrayList
+            Dim recurringAppointments As New ArrayList
 
             For i = 1 To maxDays
                 appList.initDate(sDate)
@@ -1055,7 +1055,7 @@ Public Class Widget
 
 
                                 If app.IsRecurring Then
-                                    tmpList.Add(app)
+                                    recurringAppointments.Add(app)
                                 Else
 
                                     If app.End >= Now Then
@@ -1093,7 +1093,7 @@ Public Class Widget
                 ' Each recurring item is tried against every slot. All-day occurrences are always
                 ' added. Timed ones are added only if the series' end time of day on that date is
                 ' not yet past.
-                For Each app As Appointment In tmpList
+                For Each app As Appointment In recurringAppointments
                     Dim ddate As DateTime
                     Dim offset As Integer
                     For Each ddate In appList.getDates

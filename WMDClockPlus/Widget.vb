@@ -473,38 +473,38 @@ Public Class Widget
                     key(2) = key(1).OpenSubKey("Page1")
 
                     If Not key(2) Is Nothing Then
-                        Dim sTemp As String
-                        sTemp = key(2).GetValue("Time")
+                        Dim pageValue As String
+                        pageValue = key(2).GetValue("Time")
 
-                        Dim arTemp() As String
-                        arTemp = sTemp.Split(",")
-                        If arTemp.Length > 0 Then
-                            currentCity = arTemp(0)
+                        Dim timeFields() As String
+                        timeFields = pageValue.Split(",")
+                        If timeFields.Length > 0 Then
+                            currentCity = timeFields(0)
                         End If
 
                         ' The last 8 characters must be "hh:mm am" or "hh:mm pm". "07:45 pm" gives
                         ' minute 45 and hour 7 + 12 = 19, "12:10 am" hour 0 and "12:10 pm" 12.
                         ' Anything not ending in "am" is treated as pm.
-                        sTemp = Right(sTemp, 8)
+                        pageValue = Right(pageValue, 8)
 
-                        Dim iMin As Integer = Mid(sTemp, 4, 2)
+                        Dim iMin As Integer = Mid(pageValue, 4, 2)
                         Dim iHour As Integer
-                        If (LCase(Right(sTemp, 2)) = "am") Then
-                            iHour = Left(sTemp, 2) Mod 12
+                        If (LCase(Right(pageValue, 2)) = "am") Then
+                            iHour = Left(pageValue, 2) Mod 12
                         Else
-                            iHour = Left(sTemp, 2) Mod 12 + 12
+                            iHour = Left(pageValue, 2) Mod 12 + 12
                         End If
 
                         'Get last day from page3 (last forecast)
                         key(2).Close()
                         key(2) = key(1).OpenSubKey("Page3")
-                        sTemp = key(2).GetValue("Day")
+                        pageValue = key(2).GetValue("Day")
 
                         'trim 
-                        sTemp = Trim(Mid(sTemp, InStr(sTemp, ",") + 1))
+                        pageValue = Trim(Mid(pageValue, InStr(pageValue, ",") + 1))
 
-                        Dim arTemp2() As String = Split(sTemp, "/")
-                        dResult = New DateTime(arTemp2.GetValue(2), arTemp2.GetValue(0), arTemp2.GetValue(1), iHour, iMin, 0)
+                        Dim dateFields() As String = Split(pageValue, "/")
+                        dResult = New DateTime(dateFields.GetValue(2), dateFields.GetValue(0), dateFields.GetValue(1), iHour, iMin, 0)
                         key(2).Close()
                     End If
                 End If

@@ -886,23 +886,23 @@ Public Class Widget
                         'Set background of bmpApp to BGApp and start drawing there
                         widgetMgr.drawBackground(IA, New WMDAndrokkidLib.ClickHandler(AddressOf handleClick), Position)
 
-                        Dim m As Integer
-                        Dim margin2 As Integer
+                        Dim textX As Integer
+                        Dim dateLabelWidth As Integer
 
                         ' Today's date text in fntDate sets the label column for every day. With a
-                        ' 40 px label, m = 5 + 40 + 5 = 50; type icons then push the text right by
+                        ' 40 px label, textX = 5 + 40 + 5 = 50; type icons then push the text right by
                         ' their width plus 2.
-                        margin2 = widgetMgr.getTextWidth(DateTime.Now.ToString(dateFormat), fntDate)
-                        m = LEFT_MARGIN + margin2 + 5
+                        dateLabelWidth = widgetMgr.getTextWidth(DateTime.Now.ToString(dateFormat), fntDate)
+                        textX = LEFT_MARGIN + dateLabelWidth + 5
 
-                        Dim margin1 As Integer = m
+                        Dim typeIconX As Integer = textX
                         If showAppointmentType Then
-                            m = m + imgIcoAppointment.Width + 2
+                            textX = textX + imgIcoAppointment.Width + 2
                         End If
 
                         ' Space left for text after the label column, updated before either view
                         ' draws.
-                        rightMargin = WidthWidget - m
+                        rightMargin = WidthWidget - textX
                         lineLength = WidthWidget - 5
 
 
@@ -1024,9 +1024,9 @@ Public Class Widget
                                             ' show the weekday name and later rows the date in
                                             ' dateFormat.
                                             If li <= 5 Then
-                                                liX = widgetMgr.showTextAt(d.ToString("ddd"), fntDate, 5, headY, margin2, 1, False, "", Nothing)
+                                                liX = widgetMgr.showTextAt(d.ToString("ddd"), fntDate, 5, headY, dateLabelWidth, 1, False, "", Nothing)
                                             Else
-                                                liX = widgetMgr.showTextAt(d.ToString(dateFormat), fntDate, 5, headY, margin2, 1, False, "", Nothing)
+                                                liX = widgetMgr.showTextAt(d.ToString(dateFormat), fntDate, 5, headY, dateLabelWidth, 1, False, "", Nothing)
                                             End If
 
                                             li += 1
@@ -1287,7 +1287,7 @@ Public Class Widget
                                                                     ' The icon is drawn only if the row fits in the
                                                                     ' widget.
                                                                     If headY + lineHeight < HeightWidget Then
-                                                                        widgetMgr.showImageAt(imgIcon, margin1, iconY, "", Nothing)
+                                                                        widgetMgr.showImageAt(imgIcon, typeIconX, iconY, "", Nothing)
                                                                     End If
                                                                 End If
 
@@ -1312,7 +1312,7 @@ Public Class Widget
                                                                 ' Text wraps to at most maxLinesPerAppointment
                                                                 ' lines. showTextAt returns the next y, or -1 when
                                                                 ' the text no longer fits.
-                                                                headY = widgetMgr.showTextAt(lsText & lsEndTime & lsItem, fntAppService, m, headY, WidthWidget - m - userMargin, maxLinesPerAppointment, False, lsItemId, a)
+                                                                headY = widgetMgr.showTextAt(lsText & lsEndTime & lsItem, fntAppService, textX, headY, WidthWidget - textX - userMargin, maxLinesPerAppointment, False, lsItemId, a)
                                                                 allApps = True
 
                                                                 ' -1 means the widget is full; the check after the
@@ -1432,10 +1432,10 @@ Public Class Widget
                                                                     If lineHeight > imgIcoTask.Height Then
                                                                         iconY = headY + (lineHeight - imgIcoTask.Height) / 2
                                                                     End If
-                                                                    widgetMgr.showImageAt(imgIcoTask, margin1, iconY, "", Nothing)
+                                                                    widgetMgr.showImageAt(imgIcoTask, typeIconX, iconY, "", Nothing)
                                                                 End If
 
-                                                                headY = widgetMgr.showTextAt(lsItem, fntTaskService, m, headY, WidthWidget - m - userMargin, maxLinesPerAppointment, False, lsItemId, t)
+                                                                headY = widgetMgr.showTextAt(lsItem, fntTaskService, textX, headY, WidthWidget - textX - userMargin, maxLinesPerAppointment, False, lsItemId, t)
 
                                                                 allTasks = True
 
@@ -1462,9 +1462,9 @@ Public Class Widget
                                             ' line, so every slot stays visible.
                                             If Not allApps And Not allTasks Then
                                                 If currentView = VIEW_TASKS Then
-                                                    headY = widgetMgr.showTextAt("No tasks.", fntNoAppointments, m, headY, rightMargin, maxLinesPerAppointment, False, "", Nothing)
+                                                    headY = widgetMgr.showTextAt("No tasks.", fntNoAppointments, textX, headY, rightMargin, maxLinesPerAppointment, False, "", Nothing)
                                                 Else
-                                                    headY = widgetMgr.showTextAt("No appointments.", fntNoAppointments, m, headY, rightMargin, maxLinesPerAppointment, False, "", Nothing)
+                                                    headY = widgetMgr.showTextAt("No appointments.", fntNoAppointments, textX, headY, rightMargin, maxLinesPerAppointment, False, "", Nothing)
                                                 End If
                                             End If
 
@@ -1476,7 +1476,7 @@ Public Class Widget
 
                                             ' The separator's returned y is where the next day row
                                             ' starts.
-                                            headY = widgetMgr.drawLineAt(Color.Black, 1, m, headY, lineLength)
+                                            headY = widgetMgr.drawLineAt(Color.Black, 1, textX, headY, lineLength)
 
                                             ' Reset so the next day's weather test sees only that
                                             ' day's label.
@@ -3309,7 +3309,7 @@ Public Class Widget
                 Dim description As String
                 Dim wind As String
                 Dim other As String
-                Dim dsc As Microsoft.Win32.RegistryKey
+                Dim pageKey As Microsoft.Win32.RegistryKey
 
                 ' Opened read-only; a missing key leaves the previously read data in place.
                 If Not _gorapsWeatherKey Is Nothing Then _gorapsWeatherKey.Close()
@@ -3321,23 +3321,23 @@ Public Class Widget
                     _updateTime = getUpdateTime()
 
                     'Gets page 2 values
-                    dsc = _gorapsWeatherKey.OpenSubKey("Page2")
-                    If Not dsc Is Nothing Then
+                    pageKey = _gorapsWeatherKey.OpenSubKey("Page2")
+                    If Not pageKey Is Nothing Then
 
-                        currentDescription = dsc.GetValue("Desc")
-                        currentTemp = dsc.GetValue("CurrentTemp2")
-                        currentTodayTemps = "Temp (hi/lo): " & dsc.GetValue("TodayTemps")
-                        currentIcon = dsc.GetValue("CurrentIcon")
+                        currentDescription = pageKey.GetValue("Desc")
+                        currentTemp = pageKey.GetValue("CurrentTemp2")
+                        currentTodayTemps = "Temp (hi/lo): " & pageKey.GetValue("TodayTemps")
+                        currentIcon = pageKey.GetValue("CurrentIcon")
 
-                        currentWind = dsc.GetValue("Winds")
-                        other = dsc.GetValue("Other")
+                        currentWind = pageKey.GetValue("Winds")
+                        other = pageKey.GetValue("Other")
 
                         ' The description is split at "feels": the text before it plus the current
                         ' temperature, and separately the rest from "feels" on.
                         Dim element As Integer = currentDescription.IndexOf("feels")
                         If element < 0 Then element = currentDescription.Length
 
-                        _shortString1 = Trim(Left(currentDescription, element)) & " " & dsc.GetValue("CurrentTemp2")
+                        _shortString1 = Trim(Left(currentDescription, element)) & " " & pageKey.GetValue("CurrentTemp2")
                         _shortString2 = Mid(currentDescription, element + 1)
 
                         Dim w As Array = other.Split(","c)
@@ -3354,7 +3354,7 @@ Public Class Widget
                             If Not _image Is Nothing Then _image.Dispose()
                             _image = New Bitmap(getIconPath(currentIcon))
                         End If
-                        dsc.Close()
+                        pageKey.Close()
                     End If
 
 
@@ -3364,17 +3364,17 @@ Public Class Widget
                     ' Pages 3 to 7 hold the forecast days, one item per date.
                     For i As Integer = 3 To 7
 
-                        dsc = _gorapsWeatherKey.OpenSubKey("Page" & i.ToString)
+                        pageKey = _gorapsWeatherKey.OpenSubKey("Page" & i.ToString)
 
-                        If Not dsc Is Nothing Then
-                            tempsHiLo = dsc.GetValue("Temps")
-                            forecastIcon = dsc.GetValue("ForecastIcon")
-                            wind = dsc.GetValue("Winds")
-                            description = dsc.GetValue("Desc")
+                        If Not pageKey Is Nothing Then
+                            tempsHiLo = pageKey.GetValue("Temps")
+                            forecastIcon = pageKey.GetValue("ForecastIcon")
+                            wind = pageKey.GetValue("Winds")
+                            description = pageKey.GetValue("Desc")
 
-                            other = dsc.GetValue("Other")
+                            other = pageKey.GetValue("Other")
 
-                            Shortdate = dsc.GetValue("Day")
+                            Shortdate = pageKey.GetValue("Day")
 
                             ' The date text after the first comma is split on "/" as
                             ' month/day/year.
@@ -3384,7 +3384,7 @@ Public Class Widget
                             Dim day As New DateTime(days.GetValue(2), days.GetValue(0), days.GetValue(1))
 
                             _weatherInfo.Add(day, New GorapsWeatherItem(day, forecastIcon, tempsHiLo, description, wind, other, getUpdateScript))
-                            dsc.Close()
+                            pageKey.Close()
                         End If
 
                     Next
@@ -3432,9 +3432,9 @@ Public Class Widget
                             l_time = l_sub.GetValue("Time")
 
                             ' The text before the first comma is kept as the city name.
-                            Dim ss() As String = l_time.Split(","c)
-                            If ss.Length > 0 Then
-                                Me.currentCity = ss(0)
+                            Dim timeFields() As String = l_time.Split(","c)
+                            If timeFields.Length > 0 Then
+                                Me.currentCity = timeFields(0)
                             End If
 
                             ' The last 8 characters hold the time: "07:45 pm" gives minutes 45 and

@@ -1,4 +1,4 @@
-' Stand-in for the phone's btonoff.exe, which 001 starts to switch the Bluetooth radio: it flips
+' Stand-in for the phone's btonoff.exe, which WMDBTToggle starts to switch the Bluetooth radio: it flips
 ' BluetoothStatePowerOn in the device state file (DEVICE_STATE).
 Imports System.IO
 Imports Microsoft.WindowsMobile.Status
